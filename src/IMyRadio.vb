@@ -1,0 +1,7 @@
+''' <summary>
+''' Check and Changed are separate events, and handlers subscribe to each one individually.
+''' </summary>
+Public Interface IMyRadio
+    Event Check(sender As Object, e As RouteEventArgs)
+    Event Changed(sender As Object, e As RouteEventArgs)
+End Interface
