@@ -9,7 +9,7 @@ Imports Newtonsoft.Json.Linq
 Public Module ModPCLX
 
     ''' <summary>PCL-X 动态中心 API 根地址。</summary>
-    Public Const ApiBase As String = "https://api.pclx.example"
+    Public ReadOnly ApiBase As String = If(Environment.GetEnvironmentVariable("PCLX_API_BASE"), "https://api.pclx.example")
 
     ''' <summary>PCL-X 官方网站域名。</summary>
     Public Const SiteUrl As String = "https://www.pclx.example"

@@ -14,6 +14,9 @@ Public Module ModPCLXAi
 
 #Region "模型列表"
 
+    ''' <summary>AI 服务根地址。</summary>
+    Private ReadOnly AiBase As String = If(Environment.GetEnvironmentVariable("PCLX_AI_BASE"), "https://ai-backend.example")
+
     Private _Models As List(Of PCLXAiModel) = Nothing
     Private ReadOnly _ModelsLock As New Object()
 
@@ -55,7 +58,7 @@ Public Module ModPCLXAi
         Using Client = CreateClient()
             ' Replaces CreateClient's five-minute timeout, so the model list fails fast.
             Client.Timeout = TimeSpan.FromSeconds(8)
-            Using Request As New HttpRequestMessage(HttpMethod.Get, "https://ai-backend.example/api/ai/models")
+            Using Request As New HttpRequestMessage(HttpMethod.Get, AiBase & "/api/ai/models")
                 Request.Headers.TryAddWithoutValidation("X-PCLX-Version", "0.1.4")
                 Request.Headers.TryAddWithoutValidation("X-PCLX-Device", DeviceId)
                 If Not String.IsNullOrEmpty(AccessToken) Then
@@ -309,7 +312,7 @@ Public Module ModPCLXAi
 
     Private Function BuildRequest(Path As String, Body As JObject) As HttpRequestMessage
         ' Always POST. The access token is read when the request is built, not when it is sent.
-        Dim Result As New HttpRequestMessage(HttpMethod.Post, "https://ai-backend.example" & Path)
+        Dim Result As New HttpRequestMessage(HttpMethod.Post, AiBase & Path)
         Result.Headers.TryAddWithoutValidation("X-PCLX-Version", "0.1.4")
         Result.Headers.TryAddWithoutValidation("X-PCLX-Device", DeviceId)
         If Not String.IsNullOrEmpty(AccessToken) Then

@@ -765,7 +765,7 @@ Public Module ModPCLXTool
         Catch : End Try
 
         Try
-            Dim Json = HttpGetText("https://html.duckduckgo.com/html/?q=" & System.Uri.EscapeDataString(Query), 500000)
+            Dim Json = HttpGetText(If(Environment.GetEnvironmentVariable("PCLX_SEARCH_URL"), "https://html.duckduckgo.com/html/?q=") & System.Uri.EscapeDataString(Query), 500000)
             Dim Sb As New Text.StringBuilder()
             Dim LinkMatches = System.Text.RegularExpressions.Regex.Matches(Json, "<a[^>]*class=""result__a""[^>]*href=""([^""]+)""[^>]*>([\s\S]*?)</a>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             Dim SnipMatches = System.Text.RegularExpressions.Regex.Matches(Json, "class=""result__snippet""[^>]*>([\s\S]*?)</a>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
@@ -986,7 +986,7 @@ Public Module ModPCLXTool
 
         Dim McJson = ""
         Try
-            Dim List = JObject.Parse(HttpGetText("https://launchermeta.mojang.com/mc/game/version_manifest_v2.json", 4000000))
+            Dim List = JObject.Parse(HttpGetText(If(Environment.GetEnvironmentVariable("PCLX_VERSION_MANIFEST"), "https://launchermeta.mojang.com/mc/game/version_manifest_v2.json"), 4000000))
             Dim Versions = List("versions")
             If Versions IsNot Nothing Then
                 For Each Item In Versions
