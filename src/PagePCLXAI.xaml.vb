@@ -7,32 +7,11 @@ Imports MeloongCore
 Public Class PagePCLXAI
     Inherits MyPageRight
 
-    Friend WithEvents LabSubTitle As TextBlock
-    Friend WithEvents CmbModel As MyComboBox
-    Friend WithEvents CmbPermission As MyComboBox
-    Friend WithEvents BtnRetry As MyButton
-    Friend WithEvents BtnCrash As MyButton
-    Friend WithEvents LabPoints As TextBlock
-    Friend WithEvents LabLoginState As TextBlock
-    Friend WithEvents BtnNewChat As MyButton
-    Friend WithEvents PanConversations As StackPanel
-    Friend WithEvents HintBanner As MyHint
-    Friend WithEvents PanChatScroll As ScrollViewer
-    Friend WithEvents PanMessages As StackPanel
-    Friend WithEvents TextInput As MyTextBox
-    Friend WithEvents BtnSend As MyButton
-    Friend WithEvents BtnStop As MyButton
-    Friend WithEvents PanTasks As StackPanel
-    Friend WithEvents TextSubTask As MyTextBox
-    Friend WithEvents BtnSubAgent As MyButton
-    Friend WithEvents LabSubHint As TextBlock
-    Friend WithEvents LabStatus As TextBlock
-
     Private _Conversations As New List(Of PCLXAiConversation)
     Private _Current As PCLXAiConversation = Nothing
     Private _Models As New List(Of PCLXAiModel)
     Private _Settings As PCLXAiSettings = Nothing
-    Private _Cts As Threading.CancellationTokenSource = Nothing
+    Private _Cts As System.Threading.CancellationTokenSource = Nothing
     Private _Busy As Boolean = False
     Private _ModelsLoading As Boolean = False
     Private _PopulatingModels As Boolean = False
@@ -690,7 +669,7 @@ Public Class PagePCLXAI
         _RoundNumber = 0
         _StreamBlock = Nothing
         _StreamBuilder.Clear()
-        _Cts = New Threading.CancellationTokenSource
+        _Cts = New System.Threading.CancellationTokenSource
         UpdateBusyState()
         SetStatus("正在请求模型…")
         Dim Options As New PCLXAgentOptions With {
@@ -899,7 +878,7 @@ Public Class PagePCLXAI
             .PermissionMode = GetPermissionMode(),
             .MaxRounds = If(_Settings Is Nothing, 12, _Settings.MaxRounds),
             .EnableTools = (Model.Capabilities Is Nothing OrElse Model.Capabilities.Count = 0 OrElse Model.Supports("tools")),
-            .CancellationToken = Threading.CancellationToken.None
+            .CancellationToken = System.Threading.CancellationToken.None
         }
         Dim Callbacks As New PCLXAgentCallbacks With {
             .OnStatus = Sub(Status As String)
@@ -908,7 +887,7 @@ Public Class PagePCLXAI
         }
         ' The local variable named Task shadows the Task type inside this method, so the type has
         ' to be written out in full here.
-        Threading.Tasks.Task.Run(Sub()
+        System.Threading.Tasks.Task.Run(Sub()
                                      Try
                                          Dim Result = ModPCLXAgent.CreateSubAgent(Conversation, Title, Task, Options, Callbacks)
                                          RunInUi(Sub()

@@ -524,8 +524,8 @@ Public Class PagePCLXForum
             Dim TagsToken = Thread("tags")
             If TagsToken IsNot Nothing AndAlso TagsToken.Type = JTokenType.Array AndAlso CType(TagsToken, JArray).Count > 0 Then
                 Dim Parts As New List(Of String)
-                For Each Tag In CType(TagsToken, JArray)
-                    If Tag IsNot Nothing AndAlso Tag.Type <> JTokenType.Null Then Parts.Add(Tag.ToString())
+                For Each TagToken In CType(TagsToken, JArray)
+                    If TagToken IsNot Nothing AndAlso TagToken.Type <> JTokenType.Null Then Parts.Add(TagToken.ToString())
                 Next
                 If Parts.Count > 0 Then TagsText = "  ·  标签：" & String.Join("、", Parts)
             End If

@@ -421,8 +421,8 @@ Public Class PagePCLXWorkshop
         If _State Is Nothing OrElse _State.SelectedPlan Is Nothing Then Return "尚未选择方案。"
         ' Only tasks with status "done" count. 2 of 5 done shows "进度 2/5", and a null task list
         ' counts as 0/0.
-        Dim doneCount As Integer = If(_State.Tasks, New List(Of PCLXWorkshopTask)).Count(
-            Function(t) t.Status = "done")
+        Dim doneCount As Integer = If(_State.Tasks, New List(Of PCLXWorkshopTask)).Where(
+            Function(t) t.Status = "done").Count()
         Dim total As Integer = If(_State.Tasks IsNot Nothing, _State.Tasks.Count, 0)
         Return $"方案：{_State.SelectedPlan.Title} · 预计 {_State.SelectedPlan.EstimatedCredits} 积分 · 进度 {doneCount}/{total}"
     End Function
