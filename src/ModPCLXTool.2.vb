@@ -775,9 +775,10 @@ Public Module ModPCLXTool
                 Dim Href As String = System.Net.WebUtility.HtmlDecode(M.Groups(1).Value)
                 If Href.Contains("uddg=") Then
                     Dim Start = Href.IndexOf("uddg=", StringComparison.OrdinalIgnoreCase)
-                    Href = Uri.UnescapeDataString(Href.Substring(Start + 5))
+                    Href = Href.Substring(Start + 5)
                     Dim Amp = Href.IndexOf("&"c)
                     If Amp > 0 Then Href = Href.Substring(0, Amp)
+                    Href = Uri.UnescapeDataString(Href)
                 End If
                 Dim Titl As String = System.Text.RegularExpressions.Regex.Replace(System.Net.WebUtility.HtmlDecode(M.Groups(2).Value), "<[^>]+>", "").Trim()
                 Dim Snippet As String = ""

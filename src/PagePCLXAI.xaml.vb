@@ -39,11 +39,11 @@ Public Class PagePCLXAI
             _LoadedOnce = True
             _Settings = ModPCLXAiStore.GetSettings()
             SetPermissionCombo(_Settings.PermissionMode)
-            AddHandler ModPCLX.LoggedInChanged, AddressOf OnLoggedInChanged
             LoadLocalConversations()
             RefreshTasks()
             ShowWelcome()
         End If
+        AddHandler ModPCLX.LoggedInChanged, AddressOf OnLoggedInChanged
         RefreshAccountUI()
         If Not _ModelsLoading Then
             _ModelsLoading = True
@@ -69,11 +69,7 @@ Public Class PagePCLXAI
     End Sub
 
     Private Sub OnLoggedInChanged()
-        RunInUi(
-            Sub()
-                RefreshAccountUI()
-                If ModPCLX.IsLoggedIn Then RefreshAccountAsync()
-            End Sub, False)
+        RunInUi(Sub() RefreshAccountUI(), False)
     End Sub
 
     ''' <summary>

@@ -19,6 +19,7 @@ Public Class PagePCLXAccount
     ''' signed-out page makes no request.
     ''' </summary>
     Private Sub PagePCLXAccount_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        AddHandler ModPCLX.LoggedInChanged, AddressOf OnLoggedInChanged
         RefreshUI()
         If IsLoggedIn Then RefreshUserAsync()
     End Sub

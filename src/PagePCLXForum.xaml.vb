@@ -126,7 +126,7 @@ Public Class PagePCLXForum
 
     Private Sub BtnGoLogin_Click(sender As Object, e As MouseButtonEventArgs) Handles BtnGoLogin.Click
         Try
-            FrmMain.PageChange(FormMain.PageType.Other, FormMain.PageSubType.DownloadResourcePack)
+            FrmMain.PageChange(FormMain.PageType.Other, FormMain.PageSubType.Account)
         Catch ex As Exception
             Logger.Warn(ex, "跳转到账户中心失败", LogBehavior.ToastIfDebug)
             Hint("无法跳转到账户中心，请手动在左侧选择「账户中心」。", HintType.Red, True)

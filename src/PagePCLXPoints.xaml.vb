@@ -169,7 +169,7 @@ Partial Public Class PagePCLXPoints
     '未登录时点击跳转到账户中心
     Private Sub BtnGoLogin_Click(sender As Object, e As Windows.Input.MouseButtonEventArgs) Handles BtnGoLogin.Click
         Try
-            FrmMain.PageChange(FormMain.PageType.Other, FormMain.PageSubType.DownloadResourcePack)
+            FrmMain.PageChange(FormMain.PageType.Other, FormMain.PageSubType.Account)
         Catch ex As Exception
             Logger.Warn(ex, "跳转到账户中心失败", LogBehavior.ToastIfDebug)
             Hint("无法跳转到账户中心，请手动在左侧选择「账户中心」。", HintType.Red, True)

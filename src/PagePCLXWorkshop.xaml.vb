@@ -91,7 +91,7 @@ Public Class PagePCLXWorkshop
                 Dim usedOffline As Boolean = False
                 Dim errMsg As String = ""
                 Try
-                    Dim model = GetPreferredModel()
+                    Dim model = GetPreferredModel(modelIdChoice)
                     Dim modelId As String = If(model Is Nothing, "", model.Id)
                     plans = ModPCLXAiWorkshop.WorkshopGeneratePlans(fullRequirement, modelId, usedOffline)
                 Catch ex As Exception
@@ -114,7 +114,7 @@ Public Class PagePCLXWorkshop
     ''' <summary>
     ''' 取首选联机大模型（复用 AI 助手设置），用户未选则返回默认工具模型。
     ''' </summary>
-    Private Function GetPreferredModel() As PCLXAiModel
+    Private Function GetPreferredModel(chosenId As String) As PCLXAiModel
         ' Fallback order: the model picked in the combo, then the AI assistant's last chat model,
         ' then the first model with chat and "tools" support. Any failure returns Nothing, and the
         ' caller sends an empty id.
@@ -123,7 +123,6 @@ Public Class PagePCLXWorkshop
             Dim models = ModPCLXAi.GetModels(False)
             If models Is Nothing Then Return Nothing
             ' 快捷选项里用户选择的模型优先。
-            Dim chosenId As String = GetSelectedModelId()
             If chosenId <> "" Then
                 Dim chosen = models.FirstOrDefault(Function(m) String.Equals(m.Id, chosenId, StringComparison.OrdinalIgnoreCase))
                 If chosen IsNot Nothing Then Return chosen
