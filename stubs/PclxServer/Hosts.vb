@@ -61,14 +61,17 @@ Partial Public Class StandInServer
                 Return Nothing
             End Function, Raw:=True)
         Map("GET", "/mc/version_manifest_v2.json",
-            Function(C) New JObject(New JProperty("latest", New JObject(New JProperty("release", _Versions(0)))),
-                New JProperty("versions", New JArray(_Versions.Select(Function(V) New JObject(New JProperty("id", V), New JProperty("type", "release"), New JProperty("url", $"{BaseUrl}/mc/v1/{V}.json")))))),
-            Raw:=False)
+            Function(C)
+                WriteJson(C.Http, 200, New JObject(New JProperty("latest", New JObject(New JProperty("release", _Versions(0)))),
+                    New JProperty("versions", New JArray(_Versions.Select(Function(V) New JObject(New JProperty("id", V), New JProperty("type", "release"), New JProperty("url", $"{BaseUrl}/mc/v1/{V}.json")))))))
+                Return Nothing
+            End Function, Raw:=True)
         Map("GET", "/mc/v1/([^/]+)\.json",
             Function(C)
                 If Not _Versions.Contains(C.Arg(1)) Then Throw New ApiError("NOT_FOUND", "no such version", 404)
-                Return New JObject(New JProperty("id", C.Arg(1)), New JProperty("type", "release"), New JProperty("mainClass", "net.minecraft.client.main.Main"))
-            End Function)
+                WriteJson(C.Http, 200, New JObject(New JProperty("id", C.Arg(1)), New JProperty("type", "release"), New JProperty("mainClass", "net.minecraft.client.main.Main")))
+                Return Nothing
+            End Function, Raw:=True)
         Map("GET", "/html/",
             Function(C)
                 Dim Html As New StringBuilder("<html><body>")
