@@ -27,6 +27,7 @@ Public MustInherit Class TestBase
         Environment.SetEnvironmentVariable("PCLX_AI_BASE", Server.BaseUrl)
         Environment.SetEnvironmentVariable("PCLX_SEARCH_URL", Server.BaseUrl & "/html/?q=")
         Environment.SetEnvironmentVariable("PCLX_VERSION_MANIFEST", Server.BaseUrl & "/mc/version_manifest_v2.json")
+        Environment.SetEnvironmentVariable("PCLX_MODRINTH_BASE", Server.BaseUrl)
     End Sub
 
     ''' <summary>Registers and logs in a new user (100 points) through the program's own call.</summary>

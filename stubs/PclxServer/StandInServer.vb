@@ -70,10 +70,12 @@ Partial Public Class StandInServer
         SeedAccounts()
         SeedForum()
         SeedFiles()
+        SeedProjects()
         MapAccount()
         MapForum()
         MapAi()
         MapHosts()
+        MapModrinth()
     End Sub
 
     Public Sub Start(Port As Integer)
