@@ -2,10 +2,7 @@ Namespace PCLCS
 
     Public Enum ModLoaders
         Forge
-        NeoForge
         Fabric
-        Quilt
-        OptiFine
     End Enum
 
     ''' <summary>

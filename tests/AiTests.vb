@@ -64,7 +64,7 @@ Public Class AiTests
     End Sub
 
     <Fact>
-    Public Sub Agent_RefusedWithoutLoginOrPoints()
+    Public Sub Agent_RefusedWithoutLoginOrModel()
         ModPCLX.Logout()
         Assert.Equal("UNAUTHORIZED", ApiCode(Sub() RunAgent("你好")))
         LoginNewUser()
