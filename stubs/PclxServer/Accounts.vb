@@ -65,15 +65,6 @@ Partial Public Class StandInServer
                                 New JProperty("balance", User.Points), New JProperty("reason", Reason), New JProperty("createdAt", Stamp(DateTimeOffset.Now))))
     End Sub
 
-    ''' <summary>Looks a user up by name, for tests and for the seeded data.</summary>
-    Public Function FindUser(Username As String) As UserRecord
-        SyncLock _Lock
-            Dim User As UserRecord = Nothing
-            _Users.TryGetValue(Username, User)
-            Return User
-        End SyncLock
-    End Function
-
     Private Function UserOfToken(Header As String) As UserRecord
         If Header Is Nothing OrElse Not Header.StartsWith("Bearer ") Then Return Nothing
         Dim Entry As Tuple(Of String, DateTimeOffset) = Nothing

@@ -86,10 +86,6 @@ Partial Public Class StandInServer
         Worker.Start()
     End Sub
 
-    Public Sub [Stop]()
-        _Listener.Close()
-    End Sub
-
     Private Sub Map(Method As String, Pattern As String, Handler As Func(Of RequestContext, Object), Optional NeedsAuth As Boolean = False, Optional Raw As Boolean = False, Optional Locked As Boolean = True)
         _Routes.Add(New Route With {.Method = Method, .Pattern = New Regex("^" & Pattern & "$"), .NeedsAuth = NeedsAuth, .Raw = Raw, .Locked = Locked, .Handler = Handler})
     End Sub
