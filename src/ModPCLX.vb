@@ -171,7 +171,10 @@ Public Module ModPCLX
             Try
                 ' Refresh failures are caught here so the restored User still stays in memory.
                 ' IsLoggedIn remains False without an AccessToken.
-                If Not String.IsNullOrEmpty(RefreshToken) Then RefreshTokens()
+                If Not String.IsNullOrEmpty(RefreshToken) Then
+                    RefreshTokens()
+                    RaiseEvent LoggedInChanged()
+                End If
             Catch ex As Exception
                 Logger.Warn(ex, "PCL-X 刷新登录状态失败", LogBehavior.ToastIfDebug)
             End Try
@@ -527,7 +530,7 @@ Public Module ModPCLX
     End Function
 
     Public Function GetForumThread(Id As String) As JToken
-        Return PclxApi($"/api/forum/threads/{Uri.EscapeDataString(Id)}", "GET", Nothing, False, True)
+        Return PclxApi($"/api/forum/threads/{Uri.EscapeDataString(Id)}", "GET", Nothing, True, True)
     End Function
 
     Public Function CreateForumThread(Category As String, Title As String, Content As String) As JToken

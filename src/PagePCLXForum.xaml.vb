@@ -102,6 +102,7 @@ Public Class PagePCLXForum
         Dim LoggedIn As Boolean = ModPCLX.IsLoggedIn
         CardGuest.Visibility = If(LoggedIn, Visibility.Collapsed, Visibility.Visible)
         BtnNewThread.IsEnabled = LoggedIn AndAlso Not IsBusy
+        BtnReply.IsEnabled = LoggedIn AndAlso Not IsBusy
         RefreshReplyState()
     End Sub
 

@@ -31,6 +31,7 @@ Public Class ForumTests
         Dim Liked = ModPCLX.LikeForumThread("t3")
         Assert.True(Liked.Value(Of Boolean)("liked"))
         Assert.Equal(Likes + 1, Liked.Value(Of Integer)("likes"))
+        Assert.True(ModPCLX.GetForumThread("t3").Value(Of Boolean)("liked"))
         Assert.False(ModPCLX.LikeForumThread("t3").Value(Of Boolean)("liked"))
     End Sub
 
