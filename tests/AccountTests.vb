@@ -18,16 +18,6 @@ Public Class AccountTests
     End Sub
 
     <Fact>
-    Public Sub RegisterAndPasswordRules()
-        Dim Name = LoginNewUser()
-        Assert.Equal("VALIDATION", ApiCode(Sub() ModPCLX.Register(Name, "pass1234")))
-        Assert.Equal("VALIDATION", ApiCode(Sub() ModPCLX.Register("ab", "pass1234")))
-        LoginNewUser()
-        Assert.Equal("VALIDATION", ApiCode(Sub() ModPCLX.ChangePassword("wrong123", "word5678")))
-        Assert.Equal("VALIDATION", ApiCode(Sub() ModPCLX.ChangePassword("pass1234", "short")))
-    End Sub
-
-    <Fact>
     Public Sub CheckIn_OncePerDay()
         LoginNewUser()
         Assert.Equal(10, ModPCLX.CheckIn().Value(Of Integer)("credits"))

@@ -46,6 +46,18 @@ Public Class AiTests
     End Sub
 
     <Fact>
+    Public Sub Agent_RefusedToolCallFedBackToTheModel()
+        LoginNewUser()
+        Dim Target = IO.Path.Combine(Root, "keep.txt")
+        IO.File.WriteAllText(Target, "留下")
+        ModMain.MsgBoxAnswer = 2
+        Dim Run = RunAgent("file_delete " & Newtonsoft.Json.JsonConvert.SerializeObject(New With {.path = Target}))
+        Assert.True(IO.File.Exists(Target))
+        Assert.Equal("denied", Run.Item2.ToolCalls.Single().Status)
+        Assert.Contains("用户拒绝执行该工具调用", Run.Item2.Content)
+    End Sub
+
+    <Fact>
     Public Sub Agent_StopsAtRoundLimit()
         LoginNewUser()
         Dim Run = RunAgent("file_list {""path"":"".""}", MaxRounds:=1)

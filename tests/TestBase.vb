@@ -14,7 +14,7 @@ Public MustInherit Class TestBase
     Public Shared ReadOnly Server As New Global.PclxServer.StandInServer()
 
     Shared Sub New()
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", IO.Path.Combine(Root, "appdata"))
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", IO.Directory.CreateDirectory(IO.Path.Combine(Root, "appdata")).FullName)
         IO.Directory.CreateDirectory(IO.Path.Combine(McFolder, "versions", "1.20.1"))
         IO.File.WriteAllText(IO.Path.Combine(McFolder, "versions", "1.20.1", "1.20.1.json"), "{""id"":""1.20.1""}")
         ModMinecraft.McFolderSelected = McFolder
