@@ -18,11 +18,9 @@ Public Module ModDownloadLib
     Public Function McInstallStart(Request As McInstallRequest) As Boolean
         Task.Run(Sub()
                      Try
-                         Using Client As New Net.Http.HttpClient()
-                             Dim Json = Client.GetStringAsync(Request.MinecraftJson).GetAwaiter().GetResult()
-                             IO.Directory.CreateDirectory(Request.InstanceFolder)
-                             IO.File.WriteAllText(IO.Path.Combine(Request.InstanceFolder, Request.NewInstanceName & ".json"), Json)
-                         End Using
+                         Dim Json = ModPCLXTool.HttpGetText(Request.MinecraftJson, Integer.MaxValue)
+                         IO.Directory.CreateDirectory(Request.InstanceFolder)
+                         IO.File.WriteAllText(IO.Path.Combine(Request.InstanceFolder, Request.NewInstanceName & ".json"), Json)
                          Logger.Info("Minecraft 版本安装完成：" & Request.NewInstanceName)
                      Catch ex As Exception
                          Logger.Warn(ex, "Minecraft 版本安装失败：" & Request.NewInstanceName, LogBehavior.ToastIfDebug)

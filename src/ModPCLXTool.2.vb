@@ -623,7 +623,7 @@ Public Module ModPCLXTool
     Private _Http As Net.Http.HttpClient = Nothing
     Private ReadOnly _HttpLock As New Object()
 
-    Private Function GetHttpClient() As Net.Http.HttpClient
+    Friend Function GetHttpClient() As Net.Http.HttpClient
         SyncLock _HttpLock
             If _Http Is Nothing Then
                 Dim Handler As New Net.Http.HttpClientHandler() With {
@@ -700,7 +700,7 @@ Public Module ModPCLXTool
         End Try
     End Function
 
-    Private Function HttpGetText(url As String, MaxChars As Integer) As String
+    Friend Function HttpGetText(url As String, MaxChars As Integer) As String
         Using Resp = GetHttpClient().GetAsync(url).GetAwaiter().GetResult()
             If Not Resp.IsSuccessStatusCode Then Throw New Exception($"HTTP {CInt(Resp.StatusCode)}")
             Dim Text = Resp.Content.ReadAsStringAsync().GetAwaiter().GetResult()
