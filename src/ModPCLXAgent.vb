@@ -61,6 +61,7 @@ Public Module ModPCLXAgent
         If Options.MaxRounds > 30 Then Options.MaxRounds = 30 '硬上限，防止失控
         If Conversation.Messages Is Nothing Then Conversation.Messages = New List(Of PCLXAiMessage)
         If Callbacks Is Nothing Then Callbacks = New PCLXAgentCallbacks
+        Dim FirstNewMessage As Integer = Conversation.Messages.Count
 
         Dim Result As New PCLXAgentResult
         '把本次对话的 id 透传给 Options。
@@ -198,10 +199,10 @@ Public Module ModPCLXAgent
         Result.Credits = TotalCredits
         If LastUsage IsNot Nothing Then Result.Balance = LastUsage.Balance
         ' In VB, Nothing = "" is True, so this also covers a run that stopped on cancellation or
-        ' the round limit. The fallback may pick an assistant answer from an earlier run of the
-        ' same conversation.
+        ' the round limit. Only the messages this run added are searched, so an answer from an
+        ' earlier run of the same conversation is never returned.
         If Result.Content = "" Then
-            Dim Last = Conversation.Messages.LastOrDefault(Function(M) M IsNot Nothing AndAlso M.Role = "assistant" AndAlso Not M.HasToolCalls)
+            Dim Last = Conversation.Messages.Skip(FirstNewMessage).LastOrDefault(Function(M) M IsNot Nothing AndAlso M.Role = "assistant" AndAlso Not M.HasToolCalls)
             If Last IsNot Nothing Then Result.Content = If(Last.Content, "")
         End If
         SaveConversation(Conversation, True)
@@ -277,12 +278,12 @@ Public Module ModPCLXAgent
     Public Function ConfirmToolCall(ToolCall As PCLXAiToolCall, Mode As PCLXPermissionMode) As Boolean
         If ToolCall Is Nothing Then Return False
         Dim Danger As PCLXToolDanger
-        ' If danger detection throws, a fresh PCLXToolDanger is used. The decision then rests on
-        ' its defaults and on ToolDef.HighRisk.
+        ' If danger detection throws, the call is treated as forbidden, so it is never run
+        ' without the user's explicit consent.
         Try
             Danger = GetDanger(ToolCall.Name, ToolCall.Arguments)
         Catch
-            Danger = New PCLXToolDanger
+            Danger = New PCLXToolDanger With {.IsForbidden = True, .ForbiddenReason = "无法判断该调用的风险"}
         End Try
         Dim ToolDef = GetTool(ToolCall.Name)
         If Danger IsNot Nothing AndAlso Danger.IsForbidden Then
@@ -503,27 +504,32 @@ Public Module ModPCLXAgent
             .CreatedAt = Date.Now,
             .UpdatedAt = Date.Now
         }
-        Dim All = ListTasks()
-        ' Inserting at the front does not fix the order; ListTasks re-sorts by UpdatedAt on every
-        ' read.
-        All.Insert(0, Task)
-        SaveTasks(All)
+        '读取与保存在同一把锁里，并发的任务更新不会互相覆盖
+        SyncLock _TaskLock
+            Dim All = ListTasks()
+            ' Inserting at the front does not fix the order; ListTasks re-sorts by UpdatedAt on
+            ' every read.
+            All.Insert(0, Task)
+            SaveTasks(All)
+        End SyncLock
         Return Task
     End Function
 
     '''<summary> 更新任务状态。</summary>
     Public Sub SetTaskStatus(TaskId As String, Status As String, Optional ResultText As String = Nothing, Optional ErrorText As String = Nothing)
         If String.IsNullOrWhiteSpace(TaskId) Then Return
-        Dim All = ListTasks()
-        Dim Task = All.FirstOrDefault(Function(T) T.Id = TaskId)
-        If Task Is Nothing Then Return
-        ' A Nothing status falls back to "pending". A Nothing result or error keeps the stored
-        ' value, while "" clears it.
-        Task.Status = If(Status, "pending")
-        Task.UpdatedAt = Date.Now
-        If ResultText IsNot Nothing Then Task.Result = ResultText
-        If ErrorText IsNot Nothing Then Task.ErrorMessage = ErrorText
-        SaveTasks(All)
+        SyncLock _TaskLock
+            Dim All = ListTasks()
+            Dim Task = All.FirstOrDefault(Function(T) T.Id = TaskId)
+            If Task Is Nothing Then Return
+            ' A Nothing status falls back to "pending". A Nothing result or error keeps the stored
+            ' value, while "" clears it.
+            Task.Status = If(Status, "pending")
+            Task.UpdatedAt = Date.Now
+            If ResultText IsNot Nothing Then Task.Result = ResultText
+            If ErrorText IsNot Nothing Then Task.ErrorMessage = ErrorText
+            SaveTasks(All)
+        End SyncLock
     End Sub
 
     '''<summary> 更新任务状态（传入整个任务对象）。</summary>
@@ -531,21 +537,25 @@ Public Module ModPCLXAgent
         If Task Is Nothing Then Return
         ' Changes the caller's object as well. An unknown Id is inserted as a new task.
         Task.UpdatedAt = Date.Now
-        Dim All = ListTasks()
-        Dim Index = All.FindIndex(Function(T) T.Id = Task.Id)
-        If Index >= 0 Then
-            All(Index) = Task
-        Else
-            All.Insert(0, Task)
-        End If
-        SaveTasks(All)
+        SyncLock _TaskLock
+            Dim All = ListTasks()
+            Dim Index = All.FindIndex(Function(T) T.Id = Task.Id)
+            If Index >= 0 Then
+                All(Index) = Task
+            Else
+                All.Insert(0, Task)
+            End If
+            SaveTasks(All)
+        End SyncLock
     End Sub
 
     '''<summary> 清理已完成（done/failed/canceled）的任务。</summary>
     Public Sub ClearFinishedTasks()
         ' Any status other than running or pending is removed, including unrecognised values.
-        Dim All = ListTasks().Where(Function(T) T.Status = "running" OrElse T.Status = "pending").ToList
-        SaveTasks(All)
+        SyncLock _TaskLock
+            Dim All = ListTasks().Where(Function(T) T.Status = "running" OrElse T.Status = "pending").ToList
+            SaveTasks(All)
+        End SyncLock
     End Sub
 
 #End Region

@@ -455,7 +455,7 @@ Public Module ModPCLXAi
                     ' ResponseHeadersRead returns as soon as the headers arrive, so the body can
                     ' be read line by line while the server is still writing it.
                     Response = Client.SendAsync(Request, HttpCompletionOption.ResponseHeadersRead, Ct).GetAwaiter().GetResult()
-                Catch ex As OperationCanceledException
+                Catch ex As OperationCanceledException When Ct.IsCancellationRequested
                     Result.IsCanceled = True
                     Return
                 Catch ex As Exception
@@ -522,7 +522,9 @@ Public Module ModPCLXAi
                         Using Stream = Response.Content.ReadAsStreamAsync().GetAwaiter().GetResult()
                             Using Reader As New StreamReader(Stream, Encoding.UTF8)
                                 Dim SawDone As Boolean = False
-                                While Not Reader.EndOfStream
+                                ' The end of the stream is seen as ReadLine returning Nothing, so
+                                ' the wait for the next line happens inside the guarded read.
+                                While True
                                     If Ct.IsCancellationRequested Then
                                         Result.IsCanceled = True
                                         Exit While
@@ -729,11 +731,17 @@ Public Module ModPCLXAi
         Dim List = New List(Of PCLXAiToolCall)
         For Each Token In Arr
             Dim ToolCall = PCLXAiToolCall.FromJToken(Token)
-            If ToolCall IsNot Nothing AndAlso Not String.IsNullOrEmpty(ToolCall.Name) Then List.Add(ToolCall)
+            If ToolCall IsNot Nothing AndAlso Not String.IsNullOrEmpty(ToolCall.Name) Then
+                List.Add(ToolCall)
+            ElseIf ToolCall IsNot Nothing AndAlso Result.ToolCalls.Count > 0 Then
+                '流式分片：没有名称的后续片段只带参数，按 index 接到之前帧里的同一个调用后面
+                Dim Index = Math.Min(If(Token.Value(Of Integer?)("index"), Result.ToolCalls.Count - 1), Result.ToolCalls.Count - 1)
+                Result.ToolCalls(Index).Arguments &= ToolCall.Arguments
+            End If
         Next
-        ' Each call replaces Result.ToolCalls with the calls from this one frame, and nothing is
-        ' merged with earlier frames. A frame with no named calls leaves the previous list in
-        ' place.
+        ' A frame with named calls replaces Result.ToolCalls with the calls from this one frame. A
+        ' frame with no named calls leaves the previous list in place, apart from the argument
+        ' pieces added above.
         If List.Count > 0 Then Result.ToolCalls = List
     End Sub
 
@@ -789,10 +797,10 @@ Public Module ModPCLXAi
         ' Unwraps the {ok, data} envelope only when both keys exist; otherwise the whole object is
         ' read.
         If Obj("ok") IsNot Nothing AndAlso Obj("data") IsNot Nothing Then Root = Obj("data")
-        If Root Is Nothing Then Throw New PCLXException("BAD_RESPONSE", "服务器返回了空响应。")
-        ' Only an object-valued error is thrown here. A string error falls through to content
-        ' extraction.
-        If Root("error") IsNot Nothing AndAlso Root("error").Type = JTokenType.Object Then
+        If Root Is Nothing OrElse Root.Type = JTokenType.Null Then Throw New PCLXException("BAD_RESPONSE", "服务器返回了空响应。")
+        ' Only an object-valued error is thrown here. A string error, or a root that is itself a
+        ' string, falls through to content extraction.
+        If Root.Type = JTokenType.Object AndAlso Root("error") IsNot Nothing AndAlso Root("error").Type = JTokenType.Object Then
             Dim EC = Root("error").Value(Of String)("code")
             Dim EM = Root("error").Value(Of String)("message")
             Throw New PCLXException(If(String.IsNullOrEmpty(EC), "AI_ERROR", EC), If(String.IsNullOrEmpty(EM), "AI 服务返回了错误。", EM))
@@ -802,8 +810,8 @@ Public Module ModPCLXAi
             Result.Content = Content
             If OnDelta IsNot Nothing Then OnDelta(Content)
         End If
-        Dim Calls = Root("toolCalls")
-        If Calls Is Nothing Then Calls = Root("tool_calls")
+        Dim Calls As JToken = Nothing
+        If Root.Type = JTokenType.Object Then Calls = If(Root("toolCalls"), Root("tool_calls"))
         If Calls IsNot Nothing Then ParseToolCalls(Calls, Result)
         Dim Usage = ParseUsage(Root)
         If Usage IsNot Nothing Then

@@ -13,7 +13,7 @@ Public Module ModPCLXMarkdown
     Private ReadOnly CodeFont As New FontFamily("Consolas, Cascadia Mono, Microsoft YaHei UI")
 
     ' 块级正则
-    Private ReadOnly RegexHeading As New Regex("^\s{0,3}(#{1,6})\s+(.*?)\s*#*\s*$")
+    Private ReadOnly RegexHeading As New Regex("^\s{0,3}(#{1,6})\s+(.*?)(?:\s+#+)?\s*$")
     ''' <summary>
     ''' The three or more marks must all be the same character, with spaces allowed between
     ''' them; a mix such as "-*-" is not a rule.

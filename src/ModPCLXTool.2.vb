@@ -165,8 +165,8 @@ Public Module ModPCLXTool
                 Danger.ForbiddenReason = ForbiddenReason
                 Return Danger
             End If
-            '写入/删除如果在工作目录之外，升级为高风险
-            If Name = "file_write" OrElse Name = "file_delete" Then
+            '写入/删除/截图保存如果在工作目录之外，升级为高风险
+            If Name = "file_write" OrElse Name = "file_delete" OrElse Name = "screenshot" Then
                 If Not IsUnderRoot(Full) Then
                     Danger.IsHighRisk = True
                     Danger.Summary = "修改工作目录之外的文件"
@@ -589,8 +589,8 @@ Public Module ModPCLXTool
             .RedirectStandardOutput = True,
             .RedirectStandardError = True,
             .CreateNoWindow = True,
-            .StandardOutputEncoding = System.Text.Encoding.UTF8,
-            .StandardErrorEncoding = System.Text.Encoding.UTF8,
+            .StandardOutputEncoding = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage),
+            .StandardErrorEncoding = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage),
             .WorkingDirectory = ToolRoot
         }
         Using Proc As Process = Process.Start(Start)
@@ -866,7 +866,7 @@ Public Module ModPCLXTool
         For Each C In Candidates
             Try
                 If IO.File.Exists(C) Then
-                    Dim AllLines = IO.File.ReadAllLines(C)
+                    Dim AllLines = ReadAllLinesShared(C)
                     Dim Tail = AllLines.Skip(Math.Max(0, AllLines.Length - Lines)).ToArray()
                     Dim Text = String.Join(vbCrLf, Tail)
                     If Text.Length > 40000 Then Text = Text.Substring(Text.Length - 40000)
@@ -882,13 +882,28 @@ Public Module ModPCLXTool
                 Dim LogFiles = IO.Directory.GetFiles(LogsDir, "*.log")
                 Dim Latest = LogFiles.OrderByDescending(Function(f) IO.File.GetLastWriteTimeUtc(f)).FirstOrDefault()
                 If Latest IsNot Nothing Then
-                    Dim AllLines = IO.File.ReadAllLines(Latest)
+                    Dim AllLines = ReadAllLinesShared(Latest)
                     Dim Tail = AllLines.Skip(Math.Max(0, AllLines.Length - Lines)).ToArray()
                     Return "日志文件：" & Latest & vbCrLf & String.Join(vbCrLf, Tail)
                 End If
             End If
         Catch : End Try
         Return "错误：没有找到 Minecraft 日志（logs/latest.log）。可能还没有启动过游戏。"
+    End Function
+
+    ''' <summary>
+    '''   按行读取文本文件；正在运行的游戏仍以写入方式打开日志时也能读取
+    ''' </summary>
+    Private Function ReadAllLinesShared(Path As String) As String()
+        Dim Lines As New List(Of String)
+        Using Reader As New IO.StreamReader(New IO.FileStream(Path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite))
+            Dim Line = Reader.ReadLine()
+            While Line IsNot Nothing
+                Lines.Add(Line)
+                Line = Reader.ReadLine()
+            End While
+        End Using
+        Return Lines.ToArray()
     End Function
 
     Public Function ScanCrashReports(Optional InstanceName As String = "") As String
@@ -1055,6 +1070,7 @@ Public Module ModPCLXTool
             Dim Header = New Byte(3) {}
             Using Fs As New IO.FileStream(TempFile, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
                 If Fs.Read(Header, 0, 4) < 4 OrElse Header(0) <> &H50 OrElse Header(1) <> &H4B Then
+                    Fs.Close()
                     Try : IO.File.Delete(TempFile) : Catch : End Try
                     Return "错误：下载到的内容不是有效的 jar/zip 文件，已丢弃。"
                 End If

@@ -16,6 +16,7 @@ Public Class PagePCLXAI
     Private _ModelsLoading As Boolean = False
     Private _PopulatingModels As Boolean = False
     Private _SubRunning As Boolean = False
+    Private _SubParent As PCLXAiConversation = Nothing
     Private _LoadedOnce As Boolean = False
 
     Private _StreamBlock As TextBlock = Nothing
@@ -616,6 +617,11 @@ Public Class PagePCLXAI
             SetBanner("未登录：AI 对话需要登录 PCL-X 账户（更多 → 账户中心）。登录后返回本页即可使用。", True)
             Exit Sub
         End If
+        ' The sub-conversation's run writes its note into this conversation when it ends.
+        If _SubRunning AndAlso _Current Is _SubParent Then
+            Hint("子对话正在运行，请等待它完成后再在此会话中发送。", HintType.Red, True)
+            Exit Sub
+        End If
         Dim Model = GetSelectedModel()
         If Model Is Nothing Then
             SetBanner("服务器未连接：还没有可用的模型列表。请点击「重试连接」。", True)
@@ -830,7 +836,7 @@ Public Class PagePCLXAI
 
     ''' <summary>
     ''' This run uses CancellationToken.None, so Stop cannot end it. _SubRunning allows only one at
-    ''' a time. _Busy is not set, so the main chat stays usable meanwhile.
+    ''' a time. _Busy is not set, so the main chat stays usable meanwhile in other conversations.
     ''' </summary>
     Private Sub BtnSubAgent_Click(sender As Object, e As MouseButtonEventArgs) Handles BtnSubAgent.Click
         If _Busy Then
@@ -863,6 +869,7 @@ Public Class PagePCLXAI
         End If
         TextSubTask.Text = ""
         _SubRunning = True
+        _SubParent = _Current
         UpdateBusyState()
         LabSubHint.Text = "子对话运行中…"
         SetStatus("子对话运行中…")
@@ -976,6 +983,12 @@ Public Class PagePCLXAI
                                      If Report Is Nothing OrElse Report.StartsWith("错误：", StringComparison.Ordinal) Then
                                          SetStatus(If(Report, "没有找到崩溃报告。"))
                                          Hint("没有找到可分析的崩溃报告（crash-reports/*.txt）。", HintType.Red, True)
+                                         Exit Sub
+                                     End If
+                                     ' A chat sent while the scan ran may have started a run, and a
+                                     ' second run must not start beside it.
+                                     If _Busy Then
+                                         Hint("请等待当前回复完成。", HintType.Red, True)
                                          Exit Sub
                                      End If
                                      ' The report goes in as the first user message before saving

@@ -16,6 +16,8 @@ Public Class AgentLocalTests
         Assert.True(Confirm("file_write", "{""path"":""a.txt""}", PCLXPermissionMode.Ask, 1))
         Assert.False(Confirm("file_write", "{""path"":""a.txt""}", PCLXPermissionMode.Ask, 2))
         Assert.True(Confirm("shell_exec", "{""command"":""dir""}", PCLXPermissionMode.AllowAll, 2))
+        Dim OutsideShot = Newtonsoft.Json.JsonConvert.SerializeObject(New With {.path = IO.Path.Combine(Root, "shot.png")})
+        Assert.False(Confirm("screenshot", OutsideShot, PCLXPermissionMode.Ask, 2))
     End Sub
 
     <Fact>

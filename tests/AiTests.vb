@@ -30,18 +30,31 @@ Public Class AiTests
         Assert.True(Run.Item2.Credits >= 1)
         Assert.Equal(100 - Run.Item2.Credits, Run.Item2.Balance)
         WaitFor(Function() If(Server.CloudConversation(Run.Item1.Id)?("messages")?.Count(), 0) = 2)
-        Assert.Equal("chat", Server.CloudConversation(Run.Item1.Id).Value(Of String)("source"))
+        WaitFor(Function() Server.CloudConversation(Run.Item1.Id).Value(Of String)("source") = "chat")
         Assert.Contains(ModPCLXAi.TryGetCloudConversations(), Function(C) C.Value(Of String)("id") = Run.Item1.Id)
+
+        Dim Canceler As New Threading.CancellationTokenSource()
+        Server.StallStreamMs = 3000
+        Dim Stopped = ModPCLXAgent.Run(Run.Item1, New PCLXAgentOptions With {.Model = "standin-chat", .CancellationToken = Canceler.Token},
+                                       New PCLXAgentCallbacks With {.OnDelta = Sub(D) Canceler.CancelAfter(300)})
+        Assert.True(Stopped.IsCanceled)
+
+        Server.WholeReplies = True
+        Try
+            Assert.Contains("整段回答", RunAgent("整段回答").Item2.Content)
+        Finally
+            Server.WholeReplies = False
+        End Try
     End Sub
 
     <Fact>
     Public Sub Agent_ToolRoundTrip()
         LoginNewUser()
-        Dim Run = RunAgent("file_list {""path"":"".""}")
+        Dim Run = RunAgent("file_list {""path"":""versions""}")
         Assert.Equal("file_list", Run.Item2.ToolCalls.Single().Name)
         Assert.Equal("done", Run.Item2.ToolCalls(0).Status)
         Assert.Equal(2, Run.Item2.Rounds)
-        Assert.Contains("[目录] versions", Run.Item2.Content)
+        Assert.Contains("[目录] 1.20.1", Run.Item2.Content)
         Assert.Equal({"user", "assistant", "tool", "assistant"}, Run.Item1.Messages.Select(Function(M) M.Role).ToArray())
     End Sub
 

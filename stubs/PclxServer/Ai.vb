@@ -10,6 +10,10 @@ Partial Public Class StandInServer
 
     ''' <summary>How many coming chat requests fail with HTTP 503 (a test sets it to check the client's retry).</summary>
     Public Property FailNextChats As Integer = 0
+    ''' <summary>How long a streamed answer pauses after its first frame (a test sets it to stop a run mid-stream).</summary>
+    Public Property StallStreamMs As Integer = 0
+    ''' <summary>When set, a streamed chat request gets its answer whole, as {ok, data: "text"} (a test sets it).</summary>
+    Public Property WholeReplies As Boolean = False
 
     Private ReadOnly _AiConversations As New Dictionary(Of String, JObject)
     Private ReadOnly _AiTasks As New Dictionary(Of String, JObject)
@@ -82,6 +86,10 @@ Partial Public Class StandInServer
         End If
         Dim Answer = StandInModel(C.Body)
         Dim Usage = ChargeChat(C.User, C.Body, Answer.Item1)
+        If WholeReplies Then
+            WriteJson(C.Http, 200, New JObject(New JProperty("ok", True), New JProperty("data", Answer.Item1)))
+            Return
+        End If
         If Not C.Body.Value(Of Boolean)("stream") Then
             WriteJson(C.Http, 200, New JObject(New JProperty("ok", True), New JProperty("data", New JObject(New JProperty("content", Answer.Item1), New JProperty("usage", Usage)))))
             Return
@@ -93,9 +101,18 @@ Partial Public Class StandInServer
             Frames.Add(New JObject(New JProperty("choices", New JArray(New JObject(New JProperty("index", 0),
                 New JProperty("delta", New JObject(New JProperty("content", Text.Substring(Offset, Math.Min(Size, Text.Length - Offset))))))))))
         Next
-        If Answer.Item2.Count > 0 Then
-            Frames.Add(New JObject(New JProperty("choices", New JArray(New JObject(New JProperty("index", 0), New JProperty("delta", New JObject(New JProperty("tool_calls", Answer.Item2))))))))
-        End If
+        ' Each tool call is sent as OpenAI-style fragments: its name with empty arguments, then the arguments in two pieces.
+        For Index = 0 To Answer.Item2.Count - 1
+            Dim ToolCall = Answer.Item2(Index)
+            Dim Arguments = ToolCall.SelectToken("function.arguments").ToString()
+            Dim Half = Arguments.Length \ 2
+            For Each Piece In {New JObject(New JProperty("index", Index), New JProperty("id", ToolCall("id")), New JProperty("type", "function"),
+                                   New JProperty("function", New JObject(New JProperty("name", ToolCall.SelectToken("function.name")), New JProperty("arguments", "")))),
+                               New JObject(New JProperty("index", Index), New JProperty("function", New JObject(New JProperty("arguments", Arguments.Substring(0, Half))))),
+                               New JObject(New JProperty("index", Index), New JProperty("function", New JObject(New JProperty("arguments", Arguments.Substring(Half)))))}
+                Frames.Add(New JObject(New JProperty("choices", New JArray(New JObject(New JProperty("index", 0), New JProperty("delta", New JObject(New JProperty("tool_calls", New JArray(Piece)))))))))
+            Next
+        Next
         Frames.Add(New JObject(New JProperty("choices", New JArray()), New JProperty("usage", Usage)))
         C.Http.Response.StatusCode = 200
         C.Http.Response.ContentType = "text/event-stream; charset=utf-8"
@@ -105,6 +122,8 @@ Partial Public Class StandInServer
             Dim Bytes = Encoding.UTF8.GetBytes(Frame & vbLf & vbLf)
             Output.Write(Bytes, 0, Bytes.Length)
             Output.Flush()
+            Threading.Thread.Sleep(StallStreamMs)
+            StallStreamMs = 0
         Next
         C.Http.Response.Close()
     End Sub
