@@ -221,18 +221,23 @@ Public Module ModPCLX
 
     Private ReadOnly _Http As New System.Net.Http.HttpClient()
     Private _HttpInited As Boolean = False
+    Private ReadOnly _HttpInitLock As New Object
 
     Private Sub EnsureHttp()
         If _HttpInited Then Return
-        ' The flag is set first, so settings that throw are not retried. HttpClient rejects
-        ' Timeout changes after its first request, so this must run before any SendAsync.
-        _HttpInited = True
-        Try
-            _Http.Timeout = TimeSpan.FromSeconds(60)
-            _Http.DefaultRequestHeaders.UserAgent.ParseAdd("PCL-X/" & ClientVersion)
-        Catch
+        ' HttpClient rejects Timeout changes after its first request, so this must run before any
+        ' SendAsync. The lock holds concurrent first callers back until the settings are made, and
+        ' the flag is set even when they throw, so they are not retried.
+        SyncLock _HttpInitLock
+            If _HttpInited Then Return
+            Try
+                _Http.Timeout = TimeSpan.FromSeconds(60)
+                _Http.DefaultRequestHeaders.UserAgent.ParseAdd("PCL-X/" & ClientVersion)
+            Catch
 
-        End Try
+            End Try
+            _HttpInited = True
+        End SyncLock
     End Sub
 
     ''' <summary>统一打 PCL-X API。</summary>
@@ -269,17 +274,18 @@ Public Module ModPCLX
         Catch
 
         End Try
-        ' Retries at most once, because the recursive call passes RetryOnAuthFail False. The Try
-        ' covers both the refresh and the retried request, so any failure of either clears the
-        ' whole local account and surfaces as UNAUTHORIZED.
+        ' Retries at most once, because the recursive call passes RetryOnAuthFail False. Only a
+        ' refresh that the server refuses clears the whole local account and surfaces as
+        ' UNAUTHORIZED; a refresh that cannot reach the server, and any failure of the retried
+        ' request, reach the caller as they are.
         If Resp.StatusCode = System.Net.HttpStatusCode.Unauthorized AndAlso RequireAuth AndAlso RetryOnAuthFail AndAlso Not String.IsNullOrEmpty(RefreshToken) Then
             Try
                 RefreshTokens()
-                Return PclxApi(Path, Method, Body, RequireAuth, False)
-            Catch ex As Exception
+            Catch ex As PCLXException When ex.Code <> "NETWORK" AndAlso ex.Code <> "BAD_RESPONSE"
                 ClearAccount()
                 Throw New PCLXException("UNAUTHORIZED", "登录已过期，请重新登录")
             End Try
+            Return PclxApi(Path, Method, Body, RequireAuth, False)
         End If
         Dim Parsed As JObject
         Try

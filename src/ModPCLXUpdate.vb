@@ -126,10 +126,11 @@ Public Module ModPCLXUpdate
                 Logger.Info($"PCL-X 下载更新：{Source}", LogBehavior.None)
                 ' ResponseHeadersRead streams the body to disk instead of buffering the whole file
                 ' in memory.
-                Dim Response = _Client.GetAsync(Source, System.Net.Http.HttpCompletionOption.ResponseHeadersRead).GetAwaiter().GetResult()
-                Response.EnsureSuccessStatusCode()
-                Using fs = IO.File.Create(savePath)
-                    Response.Content.ReadAsStreamAsync().GetAwaiter().GetResult().CopyTo(fs)
+                Using Response = _Client.GetAsync(Source, System.Net.Http.HttpCompletionOption.ResponseHeadersRead).GetAwaiter().GetResult()
+                    Response.EnsureSuccessStatusCode()
+                    Using fs = IO.File.Create(savePath)
+                        Response.Content.ReadAsStreamAsync().GetAwaiter().GetResult().CopyTo(fs)
+                    End Using
                 End Using
                 Logger.Info($"PCL-X 更新包下载完成：{savePath}", LogBehavior.None)
                 Return True
@@ -197,7 +198,7 @@ del ""%~f0""
             Sub()
             Try
                 Dim Latest = ModPCLX.GetLatestLauncher()
-                Dim LatestVersion As String = Latest.Value(Of String)("version")
+                Dim LatestVersion As String = Latest?.Value(Of String)("version")
 
                 If String.IsNullOrEmpty(LatestVersion) Then
                     RunInUi(Sub() Hint("暂时无法获取更新信息。", HintType.Red, True), False)

@@ -91,7 +91,10 @@ Public Class PagePCLXForum
                         RefreshLoginState()
                         RefreshReplyState()
                         ' An open thread is reloaded so reply and like state match the new login.
-                        If CurrentThreadId <> "" Then LoadPostsAsync()
+                        If CurrentThreadId <> "" Then
+                            RefreshThreadAsync()
+                            LoadPostsAsync()
+                        End If
                     Catch ex As Exception
                         Logger.Warn(ex, "登录状态变化后刷新论坛页面失败", LogBehavior.ToastIfDebug)
                     End Try

@@ -35,8 +35,8 @@ Public Class PagePCLXWorkshop
             Exit Sub
         End If
         RestoreQuickOptions()
-        ' _State.Requirement holds the text after BuildFullRequirement, so the restored box can
-        ' start with the 【目标环境】 line.
+        ' _State.Requirement holds the user's own text; the loader and version go back to their
+        ' combos, and the 【目标环境】 line is added again on the next generate.
         TextRequirement.Text = If(_State.Requirement, "")
         ' Cards stay collapsed unless the saved state has content for them.
         If _State.Plans IsNot Nothing AndAlso _State.Plans.Count > 0 Then
@@ -89,7 +89,7 @@ Public Class PagePCLXWorkshop
             Sub()
                 Dim plans As List(Of PCLXWorkshopPlan) = Nothing
                 Dim usedOffline As Boolean = False
-                Dim errMsg As String = ""
+                Dim errMsg As String = Nothing
                 Try
                     Dim model = GetPreferredModel(modelIdChoice)
                     Dim modelId As String = If(model Is Nothing, "", model.Id)
@@ -106,7 +106,7 @@ Public Class PagePCLXWorkshop
                             Hint("方案生成失败：" & If(errMsg, "没有返回方案"), ModMain.HintType.Red, True)
                             Exit Sub
                         End If
-                        ApplyPlans(fullRequirement, plans, usedOffline, loaderChoice, versionChoice, modelIdChoice)
+                        ApplyPlans(requirement, plans, usedOffline, loaderChoice, versionChoice, modelIdChoice)
                     End Sub, False)
             End Sub)
     End Sub

@@ -49,6 +49,9 @@ Public Class AccountTests
     Public Sub FailedRefresh_ClearsAccount()
         LoginNewUser()
         ModPCLX.AccessToken = "at_expired"
+        Assert.Equal("NOT_FOUND", ApiCode(Sub() ModPCLX.GetAiTask("task_999")))
+        Assert.True(ModPCLX.IsLoggedIn)
+        ModPCLX.AccessToken = "at_expired"
         ModPCLX.RefreshToken = "rt_unknown"
         Assert.Equal("UNAUTHORIZED", ApiCode(Sub() ModPCLX.GetPointsBalance()))
         Assert.Null(ModPCLX.User)
