@@ -584,13 +584,14 @@ Public Module ModPCLXTool
         If Timeout <= 0 Then Timeout = 30
         If Timeout > 120 Then Timeout = 120
 
+        Dim OemEncoding = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage)
         Dim Start As New ProcessStartInfo("cmd.exe", "/c " & Command) With {
             .UseShellExecute = False,
             .RedirectStandardOutput = True,
             .RedirectStandardError = True,
             .CreateNoWindow = True,
-            .StandardOutputEncoding = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage),
-            .StandardErrorEncoding = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage),
+            .StandardOutputEncoding = OemEncoding,
+            .StandardErrorEncoding = OemEncoding,
             .WorkingDirectory = ToolRoot
         }
         Using Proc As Process = Process.Start(Start)
