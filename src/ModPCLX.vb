@@ -23,7 +23,7 @@ Public Module ModPCLX
     ''' <summary>PCL-X 客户端版本号，随发版更新。</summary>
     Public Const ClientVersion As String = "0.1.4"
 
-    ''' <summary>人民币兑换积分的比率（1 元 = 0.9 积分）。</summary>
+    ''' <summary>人民币兑换积分的比率（1 分 = 0.9 积分，即 1 元 = 90 积分）。</summary>
     Public Const RechargeCreditRate As Double = 0.9
 
     '登录态（运行时；仅 RefreshToken + User 会持久化到 DPAPI 文件）
@@ -446,7 +446,7 @@ Public Module ModPCLX
     End Function
 
     Public Function CreateOrder(AmountYuan As Double) As JToken
-        ' Amount is sent in yuan. At RechargeCreditRate, 10 yuan corresponds to 9 points.
+        ' Amount is sent in yuan. At RechargeCreditRate, 10 yuan corresponds to 900 points.
         Return PclxApi("/api/points/orders", "POST", New JObject(New JProperty("amountYuan", AmountYuan)), True, True)
     End Function
 

@@ -59,7 +59,7 @@ Public Module ModPCLXAi
             ' Replaces CreateClient's five-minute timeout, so the model list fails fast.
             Client.Timeout = TimeSpan.FromSeconds(8)
             Using Request As New HttpRequestMessage(HttpMethod.Get, AiBase & "/api/ai/models")
-                Request.Headers.TryAddWithoutValidation("X-PCLX-Version", "0.1.4")
+                Request.Headers.TryAddWithoutValidation("X-PCLX-Version", ClientVersion)
                 Request.Headers.TryAddWithoutValidation("X-PCLX-Device", DeviceId)
                 If Not String.IsNullOrEmpty(AccessToken) Then
                     Request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", AccessToken)
@@ -304,7 +304,7 @@ Public Module ModPCLXAi
         Result.Timeout = TimeSpan.FromMinutes(5)
         Try
             ' A user agent the header parser rejects is skipped rather than failing the request.
-            Result.DefaultRequestHeaders.UserAgent.ParseAdd("PCL-X/0.1.4")
+            Result.DefaultRequestHeaders.UserAgent.ParseAdd("PCL-X/" & ClientVersion)
         Catch
         End Try
         Return Result
@@ -313,7 +313,7 @@ Public Module ModPCLXAi
     Private Function BuildRequest(Path As String, Body As JObject) As HttpRequestMessage
         ' Always POST. The access token is read when the request is built, not when it is sent.
         Dim Result As New HttpRequestMessage(HttpMethod.Post, AiBase & Path)
-        Result.Headers.TryAddWithoutValidation("X-PCLX-Version", "0.1.4")
+        Result.Headers.TryAddWithoutValidation("X-PCLX-Version", ClientVersion)
         Result.Headers.TryAddWithoutValidation("X-PCLX-Device", DeviceId)
         If Not String.IsNullOrEmpty(AccessToken) Then
             Result.Headers.Authorization = New AuthenticationHeaderValue("Bearer", AccessToken)

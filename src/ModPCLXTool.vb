@@ -633,7 +633,7 @@ Public Module ModPCLXTool
                 _Http = New Net.Http.HttpClient(Handler)
                 _Http.Timeout = TimeSpan.FromSeconds(100)
                 Try
-                    _Http.DefaultRequestHeaders.UserAgent.ParseAdd("PCL-X/0.1.4")
+                    _Http.DefaultRequestHeaders.UserAgent.ParseAdd("PCL-X/" & ModPCLX.ClientVersion)
                 Catch : End Try
             End If
             Return _Http

@@ -2,8 +2,7 @@ Imports MeloongCore
 
 ''' <summary>
 ''' Checks the release feed, downloads and verifies a newer launcher, and replaces the running exe
-''' after exit. CheckAtStartup and CheckByButton both compare against the literal "0.1.4", so both
-''' must change together.
+''' after exit. CheckAtStartup and CheckByButton both compare against ModPCLX.ClientVersion.
 ''' </summary>
 Public Module ModPCLXUpdate
 
@@ -26,11 +25,11 @@ Public Module ModPCLXUpdate
             Dim LatestVersion As String = Latest.Value(Of String)("version")
             If String.IsNullOrEmpty(LatestVersion) Then Return
 
-            If Not IsNewer(LatestVersion, "0.1.4") Then
-                Logger.Info("PCL-X 当前已是最新版本（0.1.4）", LogBehavior.None)
+            If Not IsNewer(LatestVersion, ModPCLX.ClientVersion) Then
+                Logger.Info($"PCL-X 当前已是最新版本（{ModPCLX.ClientVersion}）", LogBehavior.None)
                 Return
             End If
-            Logger.Info($"发现 PCL-X 新版本 {LatestVersion}，当前 0.1.4", LogBehavior.None)
+            Logger.Info($"发现 PCL-X 新版本 {LatestVersion}，当前 {ModPCLX.ClientVersion}", LogBehavior.None)
 
             Dim Asset = GetPreferredAsset(Latest)
             If Asset Is Nothing Then Return
@@ -205,12 +204,12 @@ del ""%~f0""
                     Return
                 End If
 
-                If IsNewer(LatestVersion, "0.1.4") Then
+                If IsNewer(LatestVersion, ModPCLX.ClientVersion) Then
                     RunInUi(Sub() Hint($"发现新版本 {LatestVersion}，正在后台下载……", HintType.Blue, True), False)
                     ' This repeats the feed request and the 4-second wait before downloading.
                     CheckAtStartup()
                 Else
-                    RunInUi(Sub() Hint("当前已是最新版本（0.1.4）。", HintType.Blue, True), False)
+                    RunInUi(Sub() Hint($"当前已是最新版本（{ModPCLX.ClientVersion}）。", HintType.Blue, True), False)
                 End If
             Catch ex As Exception
                 RunInUi(Sub() Hint("检查更新失败：" & ex.Message, HintType.Red, True), False)

@@ -136,7 +136,7 @@ Partial Public Class PagePCLXPoints
             ' 900, and 12.34 yuan gives 1110.6, shown as 1110.
             If TryParseAmount(TextAmount.Text, amount) Then
                 '按每元 90 积分计算
-                Dim credits As Integer = CInt(Math.Floor(amount * 100 * 0.9))
+                Dim credits As Integer = CInt(Math.Floor(amount * 100 * ModPCLX.RechargeCreditRate))
                 LabCreditsPreview.Text = "到账 " & credits & " 积分"
                 LabCreditsPreview.SetResourceReference(TextBlock.ForegroundProperty, "ColorBrush3")
                 ' Create is enabled only when the amount is valid, the user is logged in and
@@ -297,7 +297,7 @@ Partial Public Class PagePCLXPoints
             ' If the server omits credits or returns a value of 0 or less, the same
             ' 0.9-per-fen formula as the preview is used, so the panel matches what was
             ' previewed.
-            If credits <= 0 Then credits = CInt(Math.Floor(AmountYuan * 100 * 0.9))
+            If credits <= 0 Then credits = CInt(Math.Floor(AmountYuan * 100 * ModPCLX.RechargeCreditRate))
             Dim remark As String = GetStr(Data, "remark")
             ' This fallback remark must match the one in BuildOrderRow so the panel and the
             ' list show the same remark.
@@ -305,7 +305,7 @@ Partial Public Class PagePCLXPoints
             Dim payUrl As String = GetStr(Data, "payUrl", "pay_url", "url")
             ' When the server gives no pay URL, the fixed page is used. BtnOpenAfdian_Click
             ' applies the same fallback.
-            If payUrl = "" Then payUrl = "https://ifdian.net/a/taldetra"
+            If payUrl = "" Then payUrl = ModPCLX.AfdianUrl
             Dim expiresAt As String = GetStr(Data, "expiresAt", "expireAt", "expires_at")
 
             '保存最近一次订单信息（用于复制备注、取消订单、打开爱发电）
@@ -437,7 +437,7 @@ Partial Public Class PagePCLXPoints
 
     '打开爱发电支付页面
     Private Sub BtnOpenAfdian_Click(sender As Object, e As Input.MouseButtonEventArgs) Handles BtnOpenAfdian.Click
-        OpenWebsite(If(PendingPayUrl = "", "https://ifdian.net/a/taldetra", PendingPayUrl))
+        OpenWebsite(If(PendingPayUrl = "", ModPCLX.AfdianUrl, PendingPayUrl))
     End Sub
 
     '取消最近一笔订单
