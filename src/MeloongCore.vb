@@ -29,8 +29,8 @@ Namespace Global.MeloongCore
             Write("WARN", Message, Nothing, Behavior)
         End Sub
 
-        ''' <param name="SourcePath">调用方源文件路径，只记入日志。</param>
-        Public Shared Sub Warn(Ex As Exception, Message As String, Optional Behavior As LogBehavior = LogBehavior.None, Optional SourcePath As String = "")
+        ''' <param name="SourcePath">调用方源文件路径，由编译器填入。</param>
+        Public Shared Sub Warn(Ex As Exception, Message As String, Optional Behavior As LogBehavior = LogBehavior.None, <System.Runtime.CompilerServices.CallerFilePath> Optional SourcePath As String = "")
             Write("WARN", Message, Ex, Behavior)
         End Sub
 

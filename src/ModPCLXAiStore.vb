@@ -55,7 +55,7 @@ Public Module ModPCLXAiStore
                     If loaded IsNot Nothing Then settings = loaded
                 End If
             Catch ex As Exception
-                Logger.Warn(ex, "PCL-X AI 读取本地设置失败，使用默认值", LogBehavior.ToastIfDebug, "E:\Users\DevUser\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAi.vb")
+                Logger.Warn(ex, "PCL-X AI 读取本地设置失败，使用默认值", LogBehavior.ToastIfDebug)
             End Try
             ' Anything other than "allow_all", including null or a typo, is treated as "ask".
             If settings.PermissionMode <> "allow_all" Then settings.PermissionMode = "ask"
@@ -75,7 +75,7 @@ Public Module ModPCLXAiStore
             Try
                 IO.File.WriteAllText(SettingsFile, JsonConvert.SerializeObject(Settings, Formatting.Indented), New Text.UTF8Encoding(False))
             Catch ex As Exception
-                Logger.Warn(ex, "PCL-X AI 保存本地设置失败", LogBehavior.ToastIfDebug, "E:\Users\DevUser\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAi.vb")
+                Logger.Warn(ex, "PCL-X AI 保存本地设置失败", LogBehavior.ToastIfDebug)
             End Try
         End SyncLock
     End Sub
@@ -110,7 +110,7 @@ Public Module ModPCLXAiStore
             CleanMessageList(conv.Messages)
             Return conv
         Catch ex As Exception
-            Logger.Warn(ex, $"PCL-X AI 读取会话失败：{Id}", LogBehavior.ToastIfDebug, "E:\Users\DevUser\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAi.vb")
+            Logger.Warn(ex, $"PCL-X AI 读取会话失败：{Id}", LogBehavior.ToastIfDebug)
             Return Nothing
         End Try
     End Function
@@ -132,7 +132,7 @@ Public Module ModPCLXAiStore
                 End Try
             Next
         Catch ex As Exception
-            Logger.Warn(ex, "PCL-X AI 列出本地会话失败", LogBehavior.ToastIfDebug, "E:\Users\DevUser\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAi.vb")
+            Logger.Warn(ex, "PCL-X AI 列出本地会话失败", LogBehavior.ToastIfDebug)
         End Try
         ' Newest first. If the folder can't be listed, the result is empty or partial instead of
         ' an exception.
@@ -150,7 +150,7 @@ Public Module ModPCLXAiStore
                 Dim json As String = JsonConvert.SerializeObject(Conversation, Formatting.Indented)
                 IO.File.WriteAllText(ConversationFile(Conversation.Id), json, New Text.UTF8Encoding(False))
             Catch ex As Exception
-                Logger.Warn(ex, "PCL-X AI 保存会话失败", LogBehavior.ToastIfDebug, "E:\Users\DevUser\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAi.vb")
+                Logger.Warn(ex, "PCL-X AI 保存会话失败", LogBehavior.ToastIfDebug)
             End Try
         End SyncLock
         ' Runs outside the lock and after the local write, even when that write failed.
@@ -164,7 +164,7 @@ Public Module ModPCLXAiStore
                 Dim path As String = ConversationFile(Id)
                 If IO.File.Exists(path) Then IO.File.Delete(path)
             Catch ex As Exception
-                Logger.Warn(ex, $"PCL-X AI 删除会话失败：{Id}", LogBehavior.ToastIfDebug, "E:\Users\DevUser\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAi.vb")
+                Logger.Warn(ex, $"PCL-X AI 删除会话失败：{Id}", LogBehavior.ToastIfDebug)
             End Try
         End SyncLock
     End Sub

@@ -54,7 +54,7 @@ Public Module ModPCLXAiWorkshop
                 If State.Tasks Is Nothing Then State.Tasks = New List(Of PCLXWorkshopTask)
                 Return State
             Catch ex As Exception
-                Logger.Warn(ex, "PCL-X 模组工坊读取本地状态失败", LogBehavior.ToastIfDebug, "E:\Users\Dev\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAiWorkshop.vb")
+                Logger.Warn(ex, "PCL-X 模组工坊读取本地状态失败", LogBehavior.ToastIfDebug)
                 Return Nothing
             End Try
         End SyncLock
@@ -71,7 +71,7 @@ Public Module ModPCLXAiWorkshop
                 ' Written as UTF-8 without a BOM.
                 File.WriteAllText(StateFile, JsonConvert.SerializeObject(State, Formatting.Indented), New UTF8Encoding(False))
             Catch ex As Exception
-                Logger.Warn(ex, "PCL-X 模组工坊保存本地状态失败", LogBehavior.ToastIfDebug, "E:\Users\Dev\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAiWorkshop.vb")
+                Logger.Warn(ex, "PCL-X 模组工坊保存本地状态失败", LogBehavior.ToastIfDebug)
             End Try
         End SyncLock
     End Sub
@@ -188,7 +188,7 @@ Public Module ModPCLXAiWorkshop
             Catch ex As Exception
                 ' Logging failures are swallowed so they cannot block the offline fallback.
                 Try
-                    Logger.Warn(ex, "PCL-X 模组工坊方案生成失败，使用离线示例方案", LogBehavior.ToastIfDebug, "E:\Users\Dev\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAiWorkshop.vb")
+                    Logger.Warn(ex, "PCL-X 模组工坊方案生成失败，使用离线示例方案", LogBehavior.ToastIfDebug)
                 Catch
                 End Try
             End Try
@@ -369,7 +369,7 @@ Public Module ModPCLXAiWorkshop
             Next
             File.WriteAllText(JarPath, sb.ToString(), New UTF8Encoding(False))
         Catch ex As Exception
-            Logger.Warn(ex, "PCL-X 模组工坊写入占位产物失败", LogBehavior.ToastIfDebug, "E:\Users\Dev\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAiWorkshop.vb")
+            Logger.Warn(ex, "PCL-X 模组工坊写入占位产物失败", LogBehavior.ToastIfDebug)
         End Try
         ' The path is returned even when the write above failed, so the file may not exist.
         Return JarPath
@@ -409,7 +409,7 @@ Public Module ModPCLXAiWorkshop
                 Process.Start("explorer.exe", """" & Dir & """")
             End If
         Catch ex As Exception
-            Logger.Warn(ex, "打开工坊产物目录失败", LogBehavior.ToastIfDebug, "E:\Users\Dev\Desktop\PCL-X\launcher\Plain Craft Launcher 2\Modules\PCLX\ModPCLXAiWorkshop.vb")
+            Logger.Warn(ex, "打开工坊产物目录失败", LogBehavior.ToastIfDebug)
         End Try
     End Sub
 
