@@ -239,7 +239,7 @@ Public Module ModPCLXTool
 #Region "内置工具注册"
 
     Private Sub RegisterBuiltins()
-        Dim Tools As New PCLXToolDefinition With {
+        Dim Tool As New PCLXToolDefinition With {
             .Name = "file_read",
             .Description = "读取文本文件内容。path 可以是相对路径（相对当前 Minecraft 文件夹）。",
             .Parameters = MakeSchema({
@@ -250,9 +250,9 @@ Public Module ModPCLXTool
             )),
             .Execute = AddressOf DoFileRead
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "file_write",
             .Description = "写入文本文件（覆盖）。会自动创建父目录。",
             .Parameters = MakeSchema({
@@ -265,9 +265,9 @@ Public Module ModPCLXTool
             .DangerHint = "写入文件",
             .Execute = AddressOf DoFileWrite
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "file_list",
             .Description = "列出目录下的文件与子目录。",
             .Parameters = MakeSchema({}, New JObject(
@@ -275,9 +275,9 @@ Public Module ModPCLXTool
             )),
             .Execute = AddressOf DoFileList
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "file_delete",
             .Description = "删除单个文件（或空目录）。不支持递归删除目录。",
             .Parameters = MakeSchema({"path"}, New JObject(
@@ -287,9 +287,9 @@ Public Module ModPCLXTool
             .DangerHint = "删除文件",
             .Execute = AddressOf DoFileDelete
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "shell_exec",
             .Description = "在系统命令行（cmd.exe）执行命令并返回输出。仅在用户明确要求或确有必要时使用。",
             .Parameters = MakeSchema({"command"}, New JObject(
@@ -300,9 +300,9 @@ Public Module ModPCLXTool
             .DangerHint = "执行系统命令",
             .Execute = AddressOf DoShellExec
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "download_url",
             .Description = "从网络下载文件到指定路径（URL 必须是 http/https）。",
             .Parameters = MakeSchema({"url"}, New JObject(
@@ -313,9 +313,9 @@ Public Module ModPCLXTool
             .DangerHint = "从网络下载文件",
             .Execute = AddressOf DoDownloadUrl
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "web_search",
             .Description = "联网搜索（优先走后端代理，失败时直连 DuckDuckGo）。",
             .Parameters = MakeSchema({"query"}, New JObject(
@@ -323,9 +323,9 @@ Public Module ModPCLXTool
             )),
             .Execute = AddressOf DoWebSearch
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "web_fetch",
             .Description = "抓取网页正文（会去掉 HTML 标签）。",
             .Parameters = MakeSchema({"url"}, New JObject(
@@ -333,9 +333,9 @@ Public Module ModPCLXTool
             )),
             .Execute = AddressOf DoWebFetch
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "mc_log_read",
             .Description = "读取 Minecraft 最新日志（logs/latest.log）。",
             .Parameters = MakeSchema({}, New JObject(
@@ -344,9 +344,9 @@ Public Module ModPCLXTool
             )),
             .Execute = AddressOf DoMcLogRead
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "crash_report_scan",
             .Description = "扫描 Minecraft 崩溃报告（crash-reports/*.txt）并返回最近几份的内容摘要。",
             .Parameters = MakeSchema({}, New JObject(
@@ -354,9 +354,9 @@ Public Module ModPCLXTool
             )),
             .Execute = AddressOf DoCrashReportScan
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "screenshot",
             .Description = "截取当前屏幕并保存为 PNG。",
             .Parameters = MakeSchema({}, New JObject(
@@ -364,9 +364,9 @@ Public Module ModPCLXTool
             )),
             .Execute = AddressOf DoScreenshot
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "launch_game",
             .Description = "启动 Minecraft（调用 PCL 现有启动模块）。",
             .Parameters = MakeSchema({}, New JObject(
@@ -376,9 +376,9 @@ Public Module ModPCLXTool
             .DangerHint = "启动 Minecraft",
             .Execute = AddressOf DoLaunchGame
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "install_version",
             .Description = "安装原版 Minecraft 版本（调用 PCL 下载模块，仅支持原版；安装会显示在 PCL 下载进度中）。",
             .Parameters = MakeSchema({"version"}, New JObject(
@@ -388,9 +388,9 @@ Public Module ModPCLXTool
             .DangerHint = "安装 Minecraft 版本",
             .Execute = AddressOf DoInstallVersion
         }
-        Register(Tools)
+        Register(Tool)
 
-        Tools = New PCLXToolDefinition With {
+        Tool = New PCLXToolDefinition With {
             .Name = "install_mod",
             .Description = "把指定的 jar 下载并安装到当前版本的 mods 文件夹（需要直接下载地址）。",
             .Parameters = MakeSchema({"url"}, New JObject(
@@ -402,7 +402,7 @@ Public Module ModPCLXTool
             .DangerHint = "安装 mod",
             .Execute = AddressOf DoInstallMod
         }
-        Register(Tools)
+        Register(Tool)
     End Sub
 
     Private Sub Register(Def As PCLXToolDefinition)
@@ -515,9 +515,9 @@ Public Module ModPCLXTool
         Sb.AppendLine("目录：" & ResolvedPath)
         Dim Count = 0
         Try
-            For Each Sub1 In IO.Directory.EnumerateDirectories(ResolvedPath).OrderBy(Function(x) x)
+            For Each SubDir In IO.Directory.EnumerateDirectories(ResolvedPath).OrderBy(Function(x) x)
                 If Count >= 200 Then Exit For
-                Sb.AppendLine("[目录] " & IO.Path.GetFileName(Sub1))
+                Sb.AppendLine("[目录] " & IO.Path.GetFileName(SubDir))
                 Count += 1
             Next
             For Each F In IO.Directory.EnumerateFiles(ResolvedPath).OrderBy(Function(x) x)
@@ -568,7 +568,7 @@ Public Module ModPCLXTool
     End Function
 
     Private Function FormatSize(Bytes As Long) As String
-        If Bytes < 1024 Then Return CStr(Bytes) & " B"
+        If Bytes < 1024 Then Return Bytes & " B"
         If Bytes < 1024 * 1024 Then Return (Bytes / 1024.0).ToString("0.0") & " KB"
         Return (Bytes / 1024.0 / 1024.0).ToString("0.0") & " MB"
     End Function
@@ -766,10 +766,10 @@ Public Module ModPCLXTool
         Catch : End Try
 
         Try
-            Dim Json = HttpGetText(If(Environment.GetEnvironmentVariable("PCLX_SEARCH_URL"), "https://html.duckduckgo.com/html/?q=") & System.Uri.EscapeDataString(Query), 500000)
+            Dim Html = HttpGetText(If(Environment.GetEnvironmentVariable("PCLX_SEARCH_URL"), "https://html.duckduckgo.com/html/?q=") & System.Uri.EscapeDataString(Query), 500000)
             Dim Sb As New Text.StringBuilder()
-            Dim LinkMatches = System.Text.RegularExpressions.Regex.Matches(Json, "<a[^>]*class=""result__a""[^>]*href=""([^""]+)""[^>]*>([\s\S]*?)</a>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-            Dim SnipMatches = System.Text.RegularExpressions.Regex.Matches(Json, "class=""result__snippet""[^>]*>([\s\S]*?)</a>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim LinkMatches = System.Text.RegularExpressions.Regex.Matches(Html, "<a[^>]*class=""result__a""[^>]*href=""([^""]+)""[^>]*>([\s\S]*?)</a>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim SnipMatches = System.Text.RegularExpressions.Regex.Matches(Html, "class=""result__snippet""[^>]*>([\s\S]*?)</a>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             Dim Count = 0
             For Each M As System.Text.RegularExpressions.Match In LinkMatches
                 If Count >= 6 Then Exit For
@@ -781,12 +781,12 @@ Public Module ModPCLXTool
                     If Amp > 0 Then Href = Href.Substring(0, Amp)
                     Href = Uri.UnescapeDataString(Href)
                 End If
-                Dim Titl As String = System.Text.RegularExpressions.Regex.Replace(System.Net.WebUtility.HtmlDecode(M.Groups(2).Value), "<[^>]+>", "").Trim()
+                Dim Title As String = System.Text.RegularExpressions.Regex.Replace(System.Net.WebUtility.HtmlDecode(M.Groups(2).Value), "<[^>]+>", "").Trim()
                 Dim Snippet As String = ""
                 If Count < SnipMatches.Count Then
                     Snippet = System.Text.RegularExpressions.Regex.Replace(System.Net.WebUtility.HtmlDecode(SnipMatches(Count).Groups(1).Value), "<[^>]+>", "").Trim()
                 End If
-                Sb.AppendLine($"{Count + 1}. {Titl}")
+                Sb.AppendLine($"{Count + 1}. {Title}")
                 Sb.AppendLine("   " & Href)
                 If Snippet <> "" Then Sb.AppendLine("   " & Snippet)
                 Count += 1
@@ -855,12 +855,12 @@ Public Module ModPCLXTool
     End Function
 
     Private Function DoMcLogRead(Args As JObject) As String
-        Dim V = ArgStr(Args, "instance")
+        Dim InstanceName = ArgStr(Args, "instance")
         Dim Lines As Integer = ArgInt(Args, "lines", 300)
         If Lines <= 0 Then Lines = 300
         If Lines > 3000 Then Lines = 3000
 
-        Dim InstancePath = GetInstanceFolder(V)
+        Dim InstancePath = GetInstanceFolder(InstanceName)
         Dim Candidates As New List(Of String)
         Try : Candidates.Add(IO.Path.Combine(InstancePath, "logs", "latest.log")) : Catch : End Try
         Try : Candidates.Add(IO.Path.Combine(ToolRoot, "logs", "latest.log")) : Catch : End Try
@@ -972,17 +972,17 @@ Public Module ModPCLXTool
 #Region "工具：启动与安装"
 
     Private Function DoLaunchGame(Args As JObject) As String
-        Dim V = ArgStr(Args, "instance")
+        Dim InstanceName = ArgStr(Args, "instance")
         Dim Started As Boolean = False
         Dim ErrMsg As String = ""
         RunInUiWait(Sub()
                         Try
                             Dim Options As New ModLaunch.McLaunchOptions()
-                            If Not String.IsNullOrWhiteSpace(V) Then
-                                Dim Inst As New ModMinecraft.McInstance(V)
+                            If Not String.IsNullOrWhiteSpace(InstanceName) Then
+                                Dim Inst As New ModMinecraft.McInstance(InstanceName)
                                 Inst.Load()
                                 If Inst.State = ModMinecraft.McInstanceState.[Error] Then
-                                    ErrMsg = $"无法启动 {V}：{Inst.Info}"
+                                    ErrMsg = $"无法启动 {InstanceName}：{Inst.Info}"
                                     Exit Sub
                                 End If
                                 Options.Instance = Inst
@@ -998,17 +998,17 @@ Public Module ModPCLXTool
     End Function
 
     Private Function DoInstallVersion(Args As JObject) As String
-        Dim V_Ver = ArgStr(Args, "version")
-        If V_Ver = "" Then Return "错误：缺少 version 参数（例如 1.20.1）"
+        Dim VersionName = ArgStr(Args, "version")
+        If VersionName = "" Then Return "错误：缺少 version 参数（例如 1.20.1）"
 
-        Dim McJson = ""
+        Dim JsonUrl = ""
         Try
-            Dim List = JObject.Parse(HttpGetText(If(Environment.GetEnvironmentVariable("PCLX_VERSION_MANIFEST"), "https://launchermeta.mojang.com/mc/game/version_manifest_v2.json"), 4000000))
-            Dim Versions = List("versions")
+            Dim Manifest = JObject.Parse(HttpGetText(If(Environment.GetEnvironmentVariable("PCLX_VERSION_MANIFEST"), "https://launchermeta.mojang.com/mc/game/version_manifest_v2.json"), 4000000))
+            Dim Versions = Manifest("versions")
             If Versions IsNot Nothing Then
                 For Each Item In Versions
-                    If Item.Value(Of String)("id") = V_Ver Then
-                        McJson = Item.Value(Of String)("url")
+                    If Item.Value(Of String)("id") = VersionName Then
+                        JsonUrl = Item.Value(Of String)("url")
                         Exit For
                     End If
                 Next
@@ -1016,25 +1016,25 @@ Public Module ModPCLXTool
         Catch ex As Exception
             Return "错误：获取 Minecraft 版本清单失败（可能网络受限）：" & ex.Message
         End Try
-        If McJson = "" Then Return $"错误：Minecraft 版本清单中找不到版本 {V_Ver}。"
+        If JsonUrl = "" Then Return $"错误：Minecraft 版本清单中找不到版本 {VersionName}。"
 
         Dim Started As Boolean = False
         Dim ErrMsg As String = ""
         RunInUiWait(Sub()
                         Try
-                            Dim Dest = IO.Path.Combine(ModMinecraft.McFolderSelected, "versions", V_Ver) & "\"
-                            Dim Components As New PCLCS.McComponents(V_Ver, New Dictionary(Of PCLCS.ModLoaders, String), Nothing, Nothing, Nothing)
+                            Dim Dest = IO.Path.Combine(ModMinecraft.McFolderSelected, "versions", VersionName) & "\"
+                            Dim Components As New PCLCS.McComponents(VersionName, New Dictionary(Of PCLCS.ModLoaders, String), Nothing, Nothing, Nothing)
                             Dim InstallRequest As New ModDownloadLib.McInstallRequest()
-                            InstallRequest.NewInstanceName = V_Ver
+                            InstallRequest.NewInstanceName = VersionName
                             InstallRequest.InstanceFolder = Dest
                             InstallRequest.Components = Components
-                            InstallRequest.MinecraftJson = McJson
+                            InstallRequest.MinecraftJson = JsonUrl
                             Started = ModDownloadLib.McInstallStart(InstallRequest)
                         Catch ex As Exception
                             ErrMsg = ex.Message
                         End Try
                     End Sub)
-        If Started Then Return $"已开始安装原版 Minecraft {V_Ver}，进度可以在 PCL 的下载任务中查看（右下角）。安装完成后可用 launch_game 启动。"
+        If Started Then Return $"已开始安装原版 Minecraft {VersionName}，进度可以在 PCL 的下载任务中查看（右下角）。安装完成后可用 launch_game 启动。"
         If ErrMsg <> "" Then Return "错误：启动安装失败：" & ErrMsg
         Return "错误：安装未能开始，请确认 PCL 主界面已加载完成。"
     End Function
@@ -1046,7 +1046,7 @@ Public Module ModPCLXTool
             Return "错误：需要直接的 jar 下载地址（http/https）。可以先用 web_search 找到 Modrinth/CurseForge 的文件链接。"
         End If
 
-        Dim V_Ver = ArgStr(Args, "instance")
+        Dim InstanceName = ArgStr(Args, "instance")
         Dim FileName = ArgStr(Args, "filename")
         If FileName = "" Then FileName = GetFileNameFromUrl(Url)
         If Not FileName.EndsWith(".jar", StringComparison.OrdinalIgnoreCase) Then FileName = FileName & ".jar"
@@ -1054,7 +1054,7 @@ Public Module ModPCLXTool
             FileName = FileName.Replace(C, "_"c)
         Next
 
-        Dim ModsDir = IO.Path.Combine(GetInstanceFolder(V_Ver), "mods")
+        Dim ModsDir = IO.Path.Combine(GetInstanceFolder(InstanceName), "mods")
         IO.Directory.CreateDirectory(ModsDir)
         Dim Dest = IO.Path.Combine(ModsDir, FileName)
         Dim TempFile As String = Dest & ".pclxdownload"
