@@ -95,13 +95,13 @@ Public Class PagePCLXAI
                         End If
                         SetStatus($"已连接服务器，共 {Models.Count} 个模型可用。")
                     End Sub, False)
-        Catch [Error] As Exception
+        Catch ex As Exception
             RunInUi(Sub()
                         ' The list is emptied on failure, so GetSelectedModel finds nothing and
                         ' sending shows the "not connected" banner.
                         _Models = New List(Of PCLXAiModel)
                         PopulateModelCombo()
-                        SetBanner("服务器未连接：无法获取模型列表（" & FriendlyError([Error]) & "）。请检查网络后点击「重试连接」。", True)
+                        SetBanner("服务器未连接：无法获取模型列表（" & FriendlyError(ex) & "）。请检查网络后点击「重试连接」。", True)
                         SetStatus("服务器未连接。")
                     End Sub, False)
         Finally
@@ -506,7 +506,7 @@ Public Class PagePCLXAI
             UpdateToolCard(ToolCall)
             Exit Sub
         End If
-        Dim CardW As New PCLXToolCardWidget
+        Dim Card As New PCLXToolCardWidget
         Dim Border As New Border With {
             .Margin = New Thickness(0, 3, 40, 3), .Padding = New Thickness(10, 7, 10, 7),
             .CornerRadius = New CornerRadius(6), .Background = ResBrush("ColorBrushGray7"),
@@ -526,17 +526,17 @@ Public Class PagePCLXAI
         Stack.Children.Add(HeadText)
         Stack.Children.Add(BodyText)
         Border.Child = Stack
-        CardW.Border = Border
-        CardW.Head = HeadText
-        CardW.Body = BodyText
-        CardW.ToolCall = ToolCall
+        Card.Border = Border
+        Card.Head = HeadText
+        Card.Body = BodyText
+        Card.ToolCall = ToolCall
         AddHandler HeadText.MouseLeftButtonUp, Sub(s As Object, e2 As MouseButtonEventArgs)
-                                                   ToggleToolCard(CardW)
+                                                   ToggleToolCard(Card)
                                                    e2.Handled = True
                                                End Sub
         ' The card must be registered before the UpdateToolCard call below, because UpdateToolCard
         ' looks the card up by Id and does nothing when it is missing.
-        _ToolCards(ToolCall.Id) = CardW
+        _ToolCards(ToolCall.Id) = Card
         PanMessages.Children.Add(Border)
         If ToolCall.Status <> "running" Then UpdateToolCard(ToolCall)
         ScrollChatToEnd()
@@ -641,8 +641,8 @@ Public Class PagePCLXAI
         ' The conversation takes on whichever model is currently selected.
         If _Current.Model <> Model.Id Then _Current.Model = Model.Id
         If String.IsNullOrWhiteSpace(_Current.Title) OrElse _Current.Title = "新对话" Then
-            Dim Title1 = Text.Substring(0, Math.Min(18, Text.Length)).Replace(vbCrLf, " ").Replace(vbLf, " ")
-            _Current.Title = If(String.IsNullOrWhiteSpace(Title1), "新对话", Title1)
+            Dim Title = Text.Substring(0, Math.Min(18, Text.Length)).Replace(vbCrLf, " ").Replace(vbLf, " ")
+            _Current.Title = If(String.IsNullOrWhiteSpace(Title), "新对话", Title)
         End If
         If ClearInput Then TextInput.Text = ""
         Dim UserMsg As New PCLXAiMessage With {
@@ -689,8 +689,8 @@ Public Class PagePCLXAI
                      Try
                          Dim Result = ModPCLXAgent.Run(Conversation, Options, Callbacks)
                          RunInUi(Sub() FinishAgentRun(Result), False)
-                     Catch [Error] As Exception
-                         RunInUi(Sub() FinishAgentRunError([Error]), False)
+                     Catch ex As Exception
+                         RunInUi(Sub() FinishAgentRunError(ex), False)
                      End Try
                  End Sub)
     End Sub
@@ -720,11 +720,11 @@ Public Class PagePCLXAI
                                        End If
                                    End Sub, False)
                        End Sub,
-            .OnToolCallStarted = Sub(ToolCall2 As PCLXAiToolCall)
-                                     RunInUi(Sub() AddToolCard(ToolCall2), False)
+            .OnToolCallStarted = Sub(ToolCall As PCLXAiToolCall)
+                                     RunInUi(Sub() AddToolCard(ToolCall), False)
                                  End Sub,
-            .OnToolCallFinished = Sub(ToolCall3 As PCLXAiToolCall)
-                                      RunInUi(Sub() UpdateToolCard(ToolCall3), False)
+            .OnToolCallFinished = Sub(ToolCall As PCLXAiToolCall)
+                                      RunInUi(Sub() UpdateToolCard(ToolCall), False)
                                   End Sub,
             .OnStatus = Sub(Status As String)
                             RunInUi(Sub() SetStatus(Status), False)
@@ -856,8 +856,8 @@ Public Class PagePCLXAI
             SetBanner("服务器未连接：没有可用模型。", True)
             Exit Sub
         End If
-        Dim Task As String = TextSubTask.Text.Trim()
-        If Task = "" Then
+        Dim TaskText As String = TextSubTask.Text.Trim()
+        If TaskText = "" Then
             Hint("请先填写子任务描述。", HintType.Red, True)
             Exit Sub
         End If
@@ -875,7 +875,7 @@ Public Class PagePCLXAI
         SetStatus("子对话运行中…")
         RefreshTasks()
         Dim Conversation = _Current
-        Dim Title = Task.Substring(0, Math.Min(18, Task.Length)).Replace(vbCrLf, " ").Replace(vbLf, " ")
+        Dim Title = TaskText.Substring(0, Math.Min(18, TaskText.Length)).Replace(vbCrLf, " ").Replace(vbLf, " ")
         Dim Options As New PCLXAgentOptions With {
             .Model = Model.Id,
             .PermissionMode = GetPermissionMode(),
@@ -888,38 +888,36 @@ Public Class PagePCLXAI
                             RunInUi(Sub() LabSubHint.Text = "子对话：" & Status, False)
                         End Sub
         }
-        ' The local variable named Task shadows the Task type inside this method, so the type has
-        ' to be written out in full here.
-        System.Threading.Tasks.Task.Run(Sub()
-                                     Try
-                                         Dim Result = ModPCLXAgent.CreateSubAgent(Conversation, Title, Task, Options, Callbacks)
-                                         RunInUi(Sub()
-                                                     _SubRunning = False
-                                                     UpdateBusyState()
-                                                     If Result IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(Result.ErrorMessage) Then
-                                                         LabSubHint.Text = "子对话失败：" & Result.ErrorMessage
-                                                     Else
-                                                         LabSubHint.Text = "子对话完成，结果已汇总到主对话。"
-                                                     End If
-                                                     ' This is a reference check, so the messages are
-                                                     ' redrawn only if the same conversation object is
-                                                     ' still shown.
-                                                     If _Current Is Conversation Then RenderMessages(Conversation)
-                                                     RenderConversationList()
-                                                     RefreshTasks()
-                                                     RefreshAccountAsync()
-                                                     ScrollChatToEnd()
-                                                 End Sub, False)
-                                     Catch [Error] As Exception
-                                         RunInUi(Sub()
-                                                     _SubRunning = False
-                                                     UpdateBusyState()
-                                                     LabSubHint.Text = "子对话失败：" & FriendlyError([Error])
-                                                     RefreshTasks()
-                                                     Hint("子对话失败：" & FriendlyError([Error]), HintType.Red, True)
-                                                 End Sub, False)
-                                     End Try
-                                 End Sub)
+        Task.Run(Sub()
+                     Try
+                         Dim Result = ModPCLXAgent.CreateSubAgent(Conversation, Title, TaskText, Options, Callbacks)
+                         RunInUi(Sub()
+                                     _SubRunning = False
+                                     UpdateBusyState()
+                                     If Result IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(Result.ErrorMessage) Then
+                                         LabSubHint.Text = "子对话失败：" & Result.ErrorMessage
+                                     Else
+                                         LabSubHint.Text = "子对话完成，结果已汇总到主对话。"
+                                     End If
+                                     ' This is a reference check, so the messages are
+                                     ' redrawn only if the same conversation object is
+                                     ' still shown.
+                                     If _Current Is Conversation Then RenderMessages(Conversation)
+                                     RenderConversationList()
+                                     RefreshTasks()
+                                     RefreshAccountAsync()
+                                     ScrollChatToEnd()
+                                 End Sub, False)
+                     Catch ex As Exception
+                         RunInUi(Sub()
+                                     _SubRunning = False
+                                     UpdateBusyState()
+                                     LabSubHint.Text = "子对话失败：" & FriendlyError(ex)
+                                     RefreshTasks()
+                                     Hint("子对话失败：" & FriendlyError(ex), HintType.Red, True)
+                                 End Sub, False)
+                     End Try
+                 End Sub)
     End Sub
 
     Private Sub RefreshTasks()
@@ -1005,8 +1003,8 @@ Public Class PagePCLXAI
                                      SetBanner("", False)
                                      StartAgentRun(Model)
                                  End Sub, False)
-                     Catch [Error] As Exception
-                         RunInUi(Sub() SetStatus("扫描崩溃报告失败：" & [Error].Message), False)
+                     Catch ex As Exception
+                         RunInUi(Sub() SetStatus("扫描崩溃报告失败：" & ex.Message), False)
                      End Try
                  End Sub)
     End Sub
