@@ -11,7 +11,7 @@ Imports MeloongCore
 ''' </summary>
 Public Module ModPCLXAiWorkshop
 
-    '#Region "路径与持久化"
+#Region "路径与持久化"
 
     ' 工坊产物（占位 jar、脚手架等）的存放根目录
     Public ReadOnly Property WorkshopDir As String
@@ -36,9 +36,9 @@ Public Module ModPCLXAiWorkshop
         End Get
     End Property
 
-    '#End Region
+#End Region
 
-    '#Region "本地状态持久化"
+#Region "本地状态持久化"
 
     ' 读取工坊本地状态；文件不存在或读取失败时返回 Nothing（调用方用默认空状态）
     Public Function WorkshopLoadState() As PCLXWorkshopState
@@ -76,9 +76,9 @@ Public Module ModPCLXAiWorkshop
         End SyncLock
     End Sub
 
-    '#End Region
+#End Region
 
-    '#Region "AI 方案生成"
+#Region "AI 方案生成"
 
     ' 离线示例方案：AI 不可用时回退
     Public Function WorkshopOfflinePlans(Requirement As String, Optional Model As PCLXAiModel = Nothing) As List(Of PCLXWorkshopPlan)
@@ -220,13 +220,13 @@ Public Module ModPCLXAiWorkshop
         Dim arrayEnd As Integer = cleaned.LastIndexOf("]"c)
         If arrayStart < 0 OrElse arrayEnd <= arrayStart Then Return Plans
         Dim jsonPart As String = cleaned.Substring(arrayStart, arrayEnd - arrayStart + 1)
-        Dim Obj As JArray = Nothing
+        Dim planArray As JArray = Nothing
         Try
-            Obj = JArray.Parse(jsonPart)
+            planArray = JArray.Parse(jsonPart)
         Catch
             Return Plans
         End Try
-        For Each x As JToken In Obj
+        For Each x As JToken In planArray
             If x.Type <> JTokenType.Object Then Continue For
             ' Each element is parsed in its own Try, so one malformed element is skipped
             ' without losing the others.
@@ -244,26 +244,26 @@ Public Module ModPCLXAiWorkshop
                 ' Summary can end up Nothing when "description" is also absent.
                 If String.IsNullOrWhiteSpace(Plan.Summary) Then Plan.Summary = x.Value(Of String)("description")
                 ' estimatedCredits
-                Dim cr As Integer = 0
+                Dim credits As Integer = 0
                 Try
-                    ' A value that cannot convert to Integer leaves cr at 0 and falls to the
+                    ' A value that cannot convert to Integer leaves credits at 0 and falls to the
                     ' estimate below.
-                    If x("estimatedCredits") IsNot Nothing Then cr = x.Value(Of Integer)("estimatedCredits")
+                    If x("estimatedCredits") IsNot Nothing Then credits = x.Value(Of Integer)("estimatedCredits")
                 Catch
                 End Try
-                If cr <= 0 Then
+                If credits <= 0 Then
                     Try
-                        cr = ModPCLXAi.EstimateCredits(Model, Plan.Title & Plan.Summary, 2000)
+                        credits = ModPCLXAi.EstimateCredits(Model, Plan.Title & Plan.Summary, 2000)
                     Catch
                         ' The final fallback when the estimate itself fails.
-                        cr = 200
+                        credits = 200
                     End Try
                 End If
-                Plan.EstimatedCredits = cr
+                Plan.EstimatedCredits = credits
                 ' steps
                 Dim Steps As JToken = x("steps")
                 If Steps IsNot Nothing AndAlso Steps.Type = JTokenType.Array Then
-                    For Each st In CType(Steps, IEnumerable(Of JToken))
+                    For Each st In Steps
                         ' A non-string step token yields its JSON text here.
                         Dim v As String = st.ToString().Trim()
                         If v <> "" Then Plan.Steps.Add(v)
@@ -289,9 +289,9 @@ Public Module ModPCLXAiWorkshop
         }
     End Function
 
-    '#End Region
+#End Region
 
-    '#Region "任务拆解与执行（占位流水线）"
+#Region "任务拆解与执行（占位流水线）"
 
     ' 把方案的关键步骤展开成任务列表
     Public Function WorkshopBuildTasks(Plan As PCLXWorkshopPlan) As List(Of PCLXWorkshopTask)
@@ -316,10 +316,9 @@ Public Module ModPCLXAiWorkshop
     Public Function WorkshopRunTasks(Plan As PCLXWorkshopPlan, Tasks As List(Of PCLXWorkshopTask), OnTaskChanged As Action(Of PCLXWorkshopTask), Optional Token As Threading.CancellationToken = Nothing) As String
         ' An empty task list returns "" without creating any directory.
         If Tasks Is Nothing OrElse Tasks.Count = 0 Then Return ""
-        Dim ModsDir As String = WorkshopDir
         ' One output folder per plan Id. Without an Id, each run writes to a fresh GUID
         ' folder.
-        Dim OutDir As String = Path.Combine(ModsDir, If(Plan IsNot Nothing AndAlso Not String.IsNullOrEmpty(Plan.Id), Plan.Id, Guid.NewGuid().ToString("N")), "output")
+        Dim OutDir As String = Path.Combine(WorkshopDir, If(Plan IsNot Nothing AndAlso Not String.IsNullOrEmpty(Plan.Id), Plan.Id, Guid.NewGuid().ToString("N")), "output")
         Directory.CreateDirectory(OutDir)
         For Each Task In Tasks
             ' Cancellation is checked before and after each pause. The current task is marked
@@ -378,8 +377,7 @@ Public Module ModPCLXAiWorkshop
     ' 把自由文本转成文件名安全的 slug（中文等保留，仅替换非法 Windows 文件名字符）
     Private Function BuildSlug(Text As String) As String
         Dim sb As New StringBuilder()
-        Dim src As String = If(Text, "")
-        For Each ch In src
+        For Each ch In If(Text, "")
             ' Char.IsLetterOrDigit keeps CJK and other letters. Runs of anything else collapse
             ' to one dash, and leading ones are skipped. For example, "My Cool Mod!" becomes
             ' "My-Cool-Mod".
@@ -413,6 +411,6 @@ Public Module ModPCLXAiWorkshop
         End Try
     End Sub
 
-    '#End Region
+#End Region
 
 End Module
