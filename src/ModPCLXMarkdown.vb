@@ -378,15 +378,15 @@ Public Module ModPCLXMarkdown
     End Sub
 
     Private Sub AddParagraph(Target As Panel, Text As String)
-        Dim Title As New TextBlock With {
+        Dim ParagraphText As New TextBlock With {
             .FontSize = 13,
             .TextWrapping = TextWrapping.Wrap,
             .LineHeight = 21,
             .Margin = New Thickness(0, 0, 0, 10)
         }
-        Title.SetResourceReference(TextBlock.ForegroundProperty, "ColorBrush1")
-        AddInlinesTo(Title.Inlines, Text)
-        Target.Children.Add(Title)
+        ParagraphText.SetResourceReference(TextBlock.ForegroundProperty, "ColorBrush1")
+        AddInlinesTo(ParagraphText.Inlines, Text)
+        Target.Children.Add(ParagraphText)
     End Sub
 
     Private Sub AddCodeBlock(Target As Panel, Code As String, Lang As String)

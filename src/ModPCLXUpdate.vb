@@ -113,8 +113,8 @@ Public Module ModPCLXUpdate
         Dim Sources As New List(Of String)
         Dim Mirrors = asset("mirrors")
         If Mirrors IsNot Nothing AndAlso Mirrors.Type = Newtonsoft.Json.Linq.JTokenType.Array Then
-            For Each I In Mirrors
-                Dim MirrorUrl = I.ToString()
+            For Each Mirror In Mirrors
+                Dim MirrorUrl = Mirror.ToString()
                 If Not String.IsNullOrEmpty(MirrorUrl) Then Sources.Add(MirrorUrl)
             Next
         End If

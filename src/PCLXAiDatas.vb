@@ -105,7 +105,7 @@ End Class
 Public Class PCLXAiToolCall
     '''<summary>OpenAI 工具调用 id（用于把结果回灌到上一轮消息）。</summary>
     Public Property Id As String = ""
-    '''<summary>工具名（如 read_ui_components / set_ui_text）。</summary>
+    '''<summary>工具名（如 file_read / shell_exec）。</summary>
     Public Property Name As String = ""
     '''<summary>原始 JSON 参数（按 OpenAI 规范保留原始字符串）。</summary>
     Public Property Arguments As String = ""
@@ -114,7 +114,7 @@ Public Class PCLXAiToolCall
     Public Property Result As String = ""
     '''<summary>是否执行失败。</summary>
     Public Property IsError As Boolean = False
-    '''<summary>生命周期状态："pending" / "running" / "ok" / "fail" / "denied"。</summary>
+    '''<summary>生命周期状态："pending" / "running" / "done" / "failed" / "denied" / "canceled"。</summary>
     Public Property Status As String = "pending"
 
     ''' <summary>
@@ -313,7 +313,7 @@ Public Class PCLXAiSettings
     Public Property MaxRounds As Integer = 12
 End Class
 
-'''<summary>调用 PCLXAiClient.StreamAsync 的参数。</summary>
+'''<summary>调用 ModPCLXAi.StreamChat 的参数。</summary>
 Public Class PCLXAiStreamOptions
     Public Property Model As String = ""
     Public Property Messages As JArray = Nothing

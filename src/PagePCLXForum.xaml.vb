@@ -528,7 +528,7 @@ Public Class PagePCLXForum
             Dim TagsToken = Thread("tags")
             If TagsToken IsNot Nothing AndAlso TagsToken.Type = JTokenType.Array AndAlso CType(TagsToken, JArray).Count > 0 Then
                 Dim Parts As New List(Of String)
-                For Each TagToken In CType(TagsToken, JArray)
+                For Each TagToken In TagsToken
                     If TagToken IsNot Nothing AndAlso TagToken.Type <> JTokenType.Null Then Parts.Add(TagToken.ToString())
                 Next
                 If Parts.Count > 0 Then TagsText = "  ·  标签：" & String.Join("、", Parts)

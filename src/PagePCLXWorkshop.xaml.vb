@@ -361,10 +361,9 @@ Public Class PagePCLXWorkshop
             })
             ' —— “选择此方案”按钮：用一个简单 Border + TextBlock（点击处理在代码后台）。
             Dim btnSelect = CreatePlanSelectButton(plan)
-            ' Each handler keeps its own plan reference.
-            Dim capturedPlan = plan
+            ' VB gives each iteration its own plan variable, so each handler keeps its own plan.
             AddHandler btnSelect.MouseLeftButtonUp, Sub(s2, e2)
-                                                       SelectPlan(capturedPlan)
+                                                       SelectPlan(plan)
                                                        ' Marked handled so the click does not bubble
                                                        ' further up the card.
                                                        e2.Handled = True
@@ -376,7 +375,7 @@ Public Class PagePCLXWorkshop
     End Sub
 
     Private Function CreatePlanSelectButton(Plan As PCLXWorkshopPlan) As Border
-        Dim btn As New Border With {
+        Return New Border With {
             .CornerRadius = New CornerRadius(3),
             .Padding = New Thickness(14, 5, 14, 5),
             .Margin = New Thickness(0, 10, 0, 0),
@@ -392,7 +391,6 @@ Public Class PagePCLXWorkshop
                 .HorizontalAlignment = HorizontalAlignment.Center
             }
         }
-        Return btn
     End Function
 
     Private Sub SelectPlan(Plan As PCLXWorkshopPlan)
